@@ -53,6 +53,10 @@ Module Global1
     Public DubbelFel As Integer
     Public VisaResultat As Boolean = False
     Public gsDBConn As Structur.DBConnType
+    ''' <summary>
+    ''' Microsoft Graph's base URL from tidplan.ini, passed to every GraphServiceClient.
+    ''' </summary>
+    Public gsGraphURL As String
     Public gsSchema As String
     Public gsDBList() As String
     Public gsNamn As String

@@ -110,7 +110,7 @@ Module Logg
     ''' Writes only when Settings.LogOutlook is set. Post and Tabell are added to the line only when
     ''' Post is greater than zero.
     ''' </summary>
-    Public Sub LogSynk(ByVal sMode As String, ByVal sRutin As String, ByVal Post As Integer, ByVal Tabell As String)
+    Public Sub LogSynk(ByVal sMode As String, ByVal sRutin As String, Optional ByVal Post As Integer = 0, Optional ByVal Tabell As String = "")
         Dim s As String
         Dim Locked As Boolean = False
 

@@ -265,9 +265,9 @@ Module Rutiner
 
                     ' Time before the start hour on the first day, and after the end hour on the
                     ' last day, is added in full outside the walk.
-                    If Val(Format(Start, "HH")) < Starttid Then Minuter += DateDiff(DateInterval.Minute, Start, Format(Start, "yyyy-MM-dd") & " " & Format(Starttid, "00") & ":00:00")
+                    If Val(Format(Start, "HH")) < Starttid Then Minuter += DateDiff(DateInterval.Minute, Start, CDate(Format(Start, "yyyy-MM-dd") & " " & Format(Starttid, "00") & ":00:00"))
 
-                    If Val(Format(Slut, "HH")) > Sluttid Then Minuter += DateDiff(DateInterval.Minute, Format(Slut, "yyyy-MM-dd") & " " & Format(Sluttid, "00") & ":00:00", Slut)
+                    If Val(Format(Slut, "HH")) > Sluttid Then Minuter += DateDiff(DateInterval.Minute, CDate(Format(Slut, "yyyy-MM-dd") & " " & Format(Sluttid, "00") & ":00:00"), Slut)
                 Else
                     ' Reached only when Slut's date is earlier than Start's and Slut is not at
                     ' midnight, so the plain minute difference is negative.

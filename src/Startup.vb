@@ -57,6 +57,9 @@ Module Startup
             INIPath = HämtaINI(Application.StartupPath & "\tidplan.ini", "Connection", "Password", "")
             gsDBConn.Password = INIPath
 
+            INIPath = HämtaINI(Application.StartupPath & "\tidplan.ini", "Graph", "BaseUrl", "https://graph.microsoft.com/v1.0")
+            gsGraphURL = INIPath
+
 
         Catch ex As Exception
             LogERR("Error=" & CStr(ex.HResult), ex.Message, "ReadFromINI")

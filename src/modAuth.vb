@@ -23,8 +23,9 @@ Module modAuth
 
             Case 0
                 Dim clientSecretCredential As New ClientSecretCredential(Settings.TenantID, Settings.ClientID, Settings.ClientSecret)
-                ' The caller's scopes array is passed through unchanged to the client.
-                graphClient = New GraphServiceClient(clientSecretCredential, scopes)
+                ' The caller's scopes array is passed through unchanged to the client, and the base
+                ' URL comes from tidplan.ini.
+                graphClient = New GraphServiceClient(clientSecretCredential, scopes, gsGraphURL)
 
             Case Else
                 Throw New NotImplementedException($"AuthMode {Settings.AuthMode} not implemented.")

@@ -1,0 +1,132 @@
+Imports System.IO
+Imports Mono.Data.Sqlite
+
+''' <summary>
+''' Folders and databases for the tests: a data folder with its STATUS subfolder, and a server
+''' folder for the SQL Server stand-in whose databases are made from src/Database/schema.sql.
+''' </summary>
+Public Module TestData
+
+    Public Function NewDataFolder() As String
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "sm10-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(dir, "STATUS"))
+        Return dir
+    End Function
+
+    ''' <summary>Creates server\database.db from the schema, then runs the extra SQL.</summary>
+    Public Sub CreateDatabase(server As String, database As String, ParamArray sql As String())
+        Dim schema As String = File.ReadAllText(Path.Combine(TestContext.CurrentContext.TestDirectory, "Database", "schema.sql"))
+        Using c As New SqliteConnection("Data Source=" & Path.Combine(server, database & ".db") & ";Journal Mode=WAL")
+            c.Open()
+            For Each statement As String In {schema}.Concat(sql)
+                Using cmd As SqliteCommand = c.CreateCommand()
+                    cmd.CommandText = statement
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+    End Sub
+
+    Public Function Query(server As String, database As String, sql As String) As List(Of Object())
+        Dim rows As New List(Of Object())
+        Using c As New SqliteConnection("Data Source=" & Path.Combine(server, database & ".db") & ";Journal Mode=WAL")
+            c.Open()
+            Using cmd As SqliteCommand = c.CreateCommand()
+                cmd.CommandText = sql
+                Using r As SqliteDataReader = cmd.ExecuteReader()
+                    While r.Read()
+                        Dim values(r.FieldCount - 1) As Object
+                        r.GetValues(values)
+                        rows.Add(values)
+                    End While
+                End Using
+            End Using
+        End Using
+        Return rows
+    End Function
+
+End Module
+
+''' <summary>
+''' One try of the program behind the licence check: a data folder, a server folder with master
+''' and planning databases, and the Graph stand-in, with the globals that ReadFromINI and a valid
+''' licence leave. No licence file is made.
+''' </summary>
+Public Class Scenario
+    Public ReadOnly Data As String = TestData.NewDataFolder()
+    Public ReadOnly Server As String = Path.Combine(Data, "server")
+
+    Public Sub New(Optional settings As String = "[VisaLog]=1, [VisaPrg]=1")
+        Directory.CreateDirectory(Server)
+        TestData.CreateDatabase(Server, "master",
+            "INSERT INTO [tblSetSynk] ([ClientID],[TenantID],[ClientSecret]) VALUES ('client-1','tenant-1','secret-1')",
+            "UPDATE [tblSetSynk] SET " & settings)
+        Global.Syncmaster10.My.MyProject.Forms.Form1 = Nothing
+        Global1.gsPathData = Data
+        Global1.gsPathDB = Data & "\Databas"
+        Global1.gsDBConn = New Structur.DBConnType With {.Servername = Server, .Authentication = 0}
+        Global1.gsGraphURL = GraphStandIn.BaseUrl
+        Global1.gsDBList = Nothing
+        Global1.Licens = New Structur.LicensType With {.Valid = True, .SyncPrg = True, .NoTab = 50, .Datum = Today.AddYears(1), .Kund = "Test"}
+    End Sub
+
+    ''' <summary>A planning database listed in tblDBSynk, with the given users synced.</summary>
+    Public Sub AddDatabase(name As String, ParamArray users As String())
+        Dim sql As New List(Of String) From {"DROP TABLE [tblKalender]"}
+        For i As Integer = 0 To users.Length - 1
+            Dim user As String() = users(i).Split(";"c)
+            sql.Add($"INSERT INTO [tblEpost] ([PostID],[Tabell],[Exchange],[Sync]) VALUES ({i + 1},'{user(0)}','{user(1)}',1)")
+            sql.Add(CalendarTable(user(0)))
+        Next
+        TestData.CreateDatabase(Server, name, sql.ToArray())
+        Exec("master", $"INSERT INTO [tblDBSynk] ([Databas]) VALUES ('{name}')")
+    End Sub
+
+    Public Shared Function CalendarTable(name As String) As String
+        Dim schema As String = File.ReadAllText(Path.Combine(TestContext.CurrentContext.TestDirectory, "Database", "schema.sql"))
+        Return schema.Substring(schema.IndexOf("CREATE TABLE [tblKalender]")).Replace("[tblKalender]", "[" & name & "]")
+    End Function
+
+    Public Sub Exec(database As String, ParamArray sql As String())
+        Using c As New SqliteConnection("Data Source=" & Path.Combine(Server, database & ".db") & ";Journal Mode=WAL")
+            c.Open()
+            For Each statement As String In sql
+                Using cmd As SqliteCommand = c.CreateCommand()
+                    cmd.CommandText = statement
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+    End Sub
+
+    Public Function Query(database As String, sql As String) As List(Of Object())
+        Return TestData.Query(Server, database, sql)
+    End Function
+
+    Public Function StatusFile(name As String) As String
+        Dim file As String = Path.Combine(Data, "STATUS", name)
+        Return If(IO.File.Exists(file), IO.File.ReadAllText(file), "")
+    End Function
+
+    ''' <summary>What Program.Bootstrap does once the licence check has passed.</summary>
+    Public Sub Bootstrap()
+        Dim program As Type = GetType(Global1).Assembly.GetType("Syncmaster10.Program")
+        Felkod = 0
+        MemStatus = "0"
+        giBehörighet = 4
+        cnt = 0
+        cntErr = 0
+        cntSynkTab = 0
+        LogStart = Date.Now
+        program.GetMethod("LoadEPSettings", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing)
+        program.GetMethod("LoadData", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing)
+        DateFrom = DateAdd("m", -1, Today)
+        DateTo = DateAdd("m", Settings.SyncDuration + 1, DateFrom)
+    End Sub
+
+    Public ReadOnly Property Form As Form1
+        Get
+            Return Global.Syncmaster10.My.MyProject.Forms.Form1
+        End Get
+    End Property
+End Class
