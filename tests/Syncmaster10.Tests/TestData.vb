@@ -124,6 +124,31 @@ Public Class Scenario
         DateTo = DateAdd("m", Settings.SyncDuration + 1, DateFrom)
     End Sub
 
+    ''' <summary>A booking row in a calendar table; extra is more "[Column]=value" pairs.</summary>
+    Public Sub AddBooking(database As String, table As String, postId As Integer, text As String, start As Date, slut As Date,
+                          Optional startkl As Integer = 0, Optional slutkl As Integer = 0, Optional extra As String = "")
+        Exec(database, $"INSERT INTO [{table}] ([PostID],[Text],[Startdatum],[Slutdatum],[Startkl],[Slutkl],[CreatedTime]) VALUES " &
+                       $"({postId},'{text}','{start:yyyy-MM-dd}','{slut:yyyy-MM-dd}',{startkl},{slutkl},'{Now.AddDays(-1):yyyy-MM-dd HH:mm:ss}')")
+        If extra <> "" Then Exec(database, $"UPDATE [{table}] SET {extra} WHERE [PostID]={postId}")
+    End Sub
+
+    ''' <summary>Creates an event in a mailbox through the program's own Graph client.</summary>
+    Public Function PostEvent(mailbox As String, subject As String, start As Date, slut As Date, Optional allDay As Boolean = False,
+                              Optional location As String = "", Optional isPrivate As Boolean = False, Optional categories As String() = Nothing) As String
+        Dim e As New Microsoft.Graph.Models.Event With {
+            .Subject = subject, .IsAllDay = allDay,
+            .Start = New Microsoft.Graph.Models.DateTimeTimeZone With {.DateTime = start.ToString("yyyy-MM-ddTHH:mm:ss"), .TimeZone = "W. Europe Standard Time"},
+            .End = New Microsoft.Graph.Models.DateTimeTimeZone With {.DateTime = slut.ToString("yyyy-MM-ddTHH:mm:ss"), .TimeZone = "W. Europe Standard Time"},
+            .Location = New Microsoft.Graph.Models.Location With {.DisplayName = location},
+            .Categories = If(categories, New String() {}).ToList(),
+            .Sensitivity = If(isPrivate, Microsoft.Graph.Models.Sensitivity.Private, Microsoft.Graph.Models.Sensitivity.Normal)}
+        Return GetGraphServiceClient({"https://graph.microsoft.com/.default"}).Users(mailbox).Events.PostAsync(e).GetAwaiter().GetResult().Id
+    End Function
+
+    Public Function Events(mailbox As String) As List(Of Microsoft.Graph.Models.Event)
+        Return GetGraphServiceClient({"https://graph.microsoft.com/.default"}).Users(mailbox).Events.GetAsync().GetAwaiter().GetResult().Value
+    End Function
+
     Public ReadOnly Property Form As Form1
         Get
             Return Global.Syncmaster10.My.MyProject.Forms.Form1
