@@ -17,7 +17,7 @@ Module Logg
         Dim Span As TimeSpan = TabSlut - TabStart
 
         Try
-            s = gsPathData & "\status\LogLast.txt"
+            s = gsPathData & "\status\loglast.txt"
             Using fWrite As New IO.StreamWriter(s, True, System.Text.Encoding.Default)
                 If Tabell = "COMPLETED" Then
                     fWrite.Write("COMPLETED" & vbNewLine)

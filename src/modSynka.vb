@@ -867,8 +867,8 @@ Module modSynka
     ''' <summary>
     ''' Builds ColData and ValData, then clears and refills myCmd.Parameters, so myCmd must already
     ''' be the command that will run the INSERT. Most values come from Person. Some are fixed for a
-    ''' new row: Aktiv -1, Resurs 0, Deleted False, LastModified and LastModTime NULL, Created this
-    ''' table's ID and CreatedTime now.
+    ''' new row: Aktiv -1, Resurs 0, Deleted False, LastModified and LastModTime NULL, and CreatedTime
+    ''' now; Created is Person.Created.
     ''' </summary>
     Private Sub SetColData(TabellID As String, PostID As Integer)
         ColData = "[PostID],[Startdatum],[Slutdatum],[KvittDatum],[Text],[Tid],[Aktiv],[Startkl],[Slutkl],[Larmkl],[Helg],[Tabell],[Post],[Prioritet],[Repetera],[Deadline]," &
@@ -946,7 +946,7 @@ Module modSynka
             End If
             .Add("@Duration", SqlDbType.Int).Value = Person.Duration
             .Add("@Planned", SqlDbType.Int).Value = Person.Planned
-            .Add("@Created", SqlDbType.VarChar, 30).Value = gsSynka.TabellID
+            .Add("@Created", SqlDbType.VarChar, 30).Value = Person.Created
             .Add("@CreatedTime", SqlDbType.DateTime).Value = Now
             .Add("@LastModified", SqlDbType.VarChar, 30).Value = DBNull.Value
             .Add("@LastModTime", SqlDbType.DateTime).Value = DBNull.Value

@@ -10,6 +10,8 @@ Public Module TestData
     Public Function NewDataFolder() As String
         Dim dir As String = Path.Combine(Path.GetTempPath(), "sm10-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(dir, "STATUS"))
+        ' The program writes to both STATUS and status; on Linux the one is a link to the other.
+        Process.Start("ln", "-s STATUS " & Path.Combine(dir, "status")).WaitForExit()
         Return dir
     End Function
 
@@ -67,6 +69,7 @@ Public Class Scenario
         Global1.gsDBConn = New Structur.DBConnType With {.Servername = Server, .Authentication = 0}
         Global1.gsGraphURL = GraphStandIn.BaseUrl
         Global1.gsDBList = Nothing
+        Global1.Settings = Nothing
         Global1.Licens = New Structur.LicensType With {.Valid = True, .SyncPrg = True, .NoTab = 50, .Datum = Today.AddYears(1), .Kund = "Test"}
     End Sub
 
@@ -127,8 +130,8 @@ Public Class Scenario
     ''' <summary>A booking row in a calendar table; extra is more "[Column]=value" pairs.</summary>
     Public Sub AddBooking(database As String, table As String, postId As Integer, text As String, start As Date, slut As Date,
                           Optional startkl As Integer = 0, Optional slutkl As Integer = 0, Optional extra As String = "")
-        Exec(database, $"INSERT INTO [{table}] ([PostID],[Text],[Startdatum],[Slutdatum],[Startkl],[Slutkl],[CreatedTime]) VALUES " &
-                       $"({postId},'{text}','{start:yyyy-MM-dd}','{slut:yyyy-MM-dd}',{startkl},{slutkl},'{Now.AddDays(-1):yyyy-MM-dd HH:mm:ss}')")
+        Exec(database, $"INSERT INTO [{table}] ([PostID],[Text],[Startdatum],[Slutdatum],[Startkl],[Slutkl],[Created],[CreatedTime]) VALUES " &
+                       $"({postId},'{text}','{start:yyyy-MM-dd}','{slut:yyyy-MM-dd}',{startkl},{slutkl},'PLAN','{Now.AddDays(-1):yyyy-MM-dd HH:mm:ss}')")
         If extra <> "" Then Exec(database, $"UPDATE [{table}] SET {extra} WHERE [PostID]={postId}")
     End Sub
 
@@ -142,11 +145,16 @@ Public Class Scenario
             .Location = New Microsoft.Graph.Models.Location With {.DisplayName = location},
             .Categories = If(categories, New String() {}).ToList(),
             .Sensitivity = If(isPrivate, Microsoft.Graph.Models.Sensitivity.Private, Microsoft.Graph.Models.Sensitivity.Normal)}
-        Return GetGraphServiceClient({"https://graph.microsoft.com/.default"}).Users(mailbox).Events.PostAsync(e).GetAwaiter().GetResult().Id
+        Return Calendar().Users(mailbox).Events.PostAsync(e).GetAwaiter().GetResult().Id
+    End Function
+
+    ''' <summary>A Graph client of the test's own, as a user's calendar client.</summary>
+    Public Shared Function Calendar() As Microsoft.Graph.GraphServiceClient
+        Return New Microsoft.Graph.GraphServiceClient(New Azure.Identity.ClientSecretCredential("tenant", "client", "secret"), {"https://graph.microsoft.com/.default"}, GraphStandIn.BaseUrl)
     End Function
 
     Public Function Events(mailbox As String) As List(Of Microsoft.Graph.Models.Event)
-        Return GetGraphServiceClient({"https://graph.microsoft.com/.default"}).Users(mailbox).Events.GetAsync().GetAwaiter().GetResult().Value
+        Return Calendar().Users(mailbox).Events.GetAsync().GetAwaiter().GetResult().Value
     End Function
 
     Public ReadOnly Property Form As Form1
