@@ -110,7 +110,7 @@ Module modSynka
                                 ' here means the two sides disagree and need syncing.
                                 SammaPost = False
                                 If TimeDiff > 2 Then
-                                    Boolean.TryParse(Form1.ListEP.Items(p).SubItems(20).Text, PlanModify)
+                                    Boolean.TryParse(Form1.ListEP.Items(p).SubItems(18).Text, PlanModify)
                                     ' EP post
                                     Dim EP_Post As New PersonType
                                     Dim MS_Post As New PersonType
@@ -185,7 +185,7 @@ Module modSynka
                                 ' Tidsstämpeln i Outlook var nyare än i EP, push
                                 If SammaPost Then
                                     ' The database row wins if its timestamp is later, if its
-                                    ' PlanModify flag from column 20 is set, or if Settings.OneWay
+                                    ' PlanModify flag from column 18 is set, or if Settings.OneWay
                                     ' is on. Otherwise the calendar item wins. Example: a row at
                                     ' 10:05 and an item at 10:00 push to the calendar. A row at
                                     ' 10:00 and an item at 10:05, with both flags off, pull into
@@ -770,10 +770,6 @@ Module modSynka
             Else
                 Person.Ledig = 0
             End If
-            ConnectToDB()
-            If myConn.State = ConnectionState.Closed Then myConn.Open()
-            myCmd.Connection = myConn
-
             Person.Aktiv = HämtaAktiv(TabellID, PostID)
             If Person.Aktiv = True Then
                 Dim txt As String
@@ -793,6 +789,10 @@ Module modSynka
                     End If
                 End If
             End If
+            ' HämtaAktiv replaces myCmd and closes myConn, so the connection is made after it.
+            ConnectToDB()
+            If myConn.State = ConnectionState.Closed Then myConn.Open()
+            myCmd.Connection = myConn
 
             myCmd.CommandText = "UPDATE [" + TabellID + "]SET [Aktiv]=@Aktiv,
                                         [Resurser]=@Resurser,
@@ -1273,10 +1273,9 @@ Module modSynka
                     EP_PostID = CInt(Form1.ListEP.Items(cnt).SubItems(9).Text)
                 End With
                 HämtaPost(EP_Namn, EP_PostID)
-                ' Awaited, so gKeyID is read only after AddAppointmentAsync completes. cntADD is
-                ' counted before SparaEntryIDNy runs.
+                ' Awaited, so gKeyID is read only after AddAppointmentAsync completes, which also
+                ' counts the new event in cntADD.
                 Await AddAppointmentAsync()
-                cntADD += 1
                 Person.EventID = gKeyID
                 Person.LastModified = "Sync"
                 SparaEntryIDNy(EP_Namn, EP_PostID)
@@ -1424,7 +1423,6 @@ Module modSynka
                     EP_PostID = CInt(Form1.ListEP.Items(p).SubItems(9).Text)
                     HämtaPost(EP_Namn, EP_PostID)
                     Await AddAppointmentAsync()
-                    cntADD += 1
                     Person.EventID = SparaEntryIDKopplad()
                     Person.CreatedTime = Person.LastModTime
                     Person.Created = "Sync"

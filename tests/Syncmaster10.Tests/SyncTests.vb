@@ -42,4 +42,81 @@ Public Class SyncTests
         End Try
     End Sub
 
+    ''' <summary>A user whose bookings are already paired with events, as a first sync leaves them.</summary>
+    Private Shared Function Paired(s As Scenario, mailbox As String, day As Date, ParamArray bookings As String()) As String()
+        Dim ids As New List(Of String)
+        For i As Integer = 0 To bookings.Length - 1
+            Dim b As String() = bookings(i).Split("|"c)
+            Dim id As String = s.PostEvent(mailbox, b(0), day.AddDays(i).AddHours(8), day.AddDays(i).AddHours(10))
+            s.AddBooking("PlanA", "ANNA", i + 1, b(1), day.AddDays(i), day.AddDays(i), 800, 1000,
+                         $"[EventID]='{id}',[LastModified]='PLAN',[LastModTime]='{b(2)}'" & If(b.Length > 3, "," & b(3), ""))
+            ids.Add(id)
+        Next
+        Return ids.ToArray()
+    End Function
+
+    Private Shared Sub Sync(s As Scenario)
+        s.Bootstrap()
+        s.Form.Show()
+        Try
+            s.Form.BtnStart.PerformClick()
+        Finally
+            s.Form.Close()
+        End Try
+    End Sub
+
+    <Test>
+    Public Sub ChangedPairIsPushedOrPulledByTimestampAndPlanModify()
+        Dim anna As String = GraphStandIn.NewMailbox()
+        Dim s As New Scenario()
+        s.AddDatabase("PlanA", "ANNA;" & anna)
+        Dim day As Date = Today.AddDays(5)
+        Dim later As String = Now.AddMinutes(5).ToString("yyyy-MM-dd HH:mm:ss"), earlier As String = Now.AddDays(-2).ToString("yyyy-MM-dd HH:mm:ss")
+        Dim ids = Paired(s, anna, day, "Montage|Montage ny|" & later, "Städning ändrad|Städning|" & earlier, "Möte|Möte planerat|" & earlier & "|[PlanModify]=1")
+        Sync(s)
+        Dim subjects = s.Events(anna).ToDictionary(Function(e) e.Id, Function(e) e.Subject)
+        Assert.That({subjects(ids(0)), subjects(ids(2))}, [Is].EqualTo({"Montage ny", "Möte planerat"}))
+        Assert.That(s.Query("PlanA", "SELECT [Text],[Startkl],[Slutkl],[LastModified] FROM [ANNA] WHERE [PostID]=2")(0), [Is].EqualTo({"Städning ändrad", 800, 1000, "ANNA"}))
+        Assert.That(s.StatusFile("ERR_SM.TXT"), [Is].Empty)
+    End Sub
+
+    <Test>
+    Public Sub DeletedAndVanishedPairsAreDeletedOrUnlinked()
+        Dim anna As String = GraphStandIn.NewMailbox()
+        Dim s As New Scenario("[VisaLog]=1, [VisaPrg]=1, [DelOutlook]=1")
+        s.AddDatabase("PlanA", "ANNA;" & anna)
+        s.Exec("PlanA", Scenario.CalendarTable("PROJ"), "INSERT INTO [Kopplade] ([TabellID]) VALUES ('PROJ')")
+        Dim day As Date = Today.AddDays(4)
+        Dim old As String = Now.AddDays(-2).ToString("yyyy-MM-dd HH:mm:ss")
+        Dim ids = Paired(s, anna, day, "Borttagen|Borttagen|" & old & "|[Deleted]=1", "Kvar|Kvar|" & old)
+        s.AddBooking("PlanA", "ANNA", 3, "Försvunnen", day, day, 900, 1000, $"[EventID]='gone-1',[LastModified]='PLAN',[LastModTime]='{old}'")
+        s.AddBooking("PlanA", "ANNA", 4, "Låst", day, day, 900, 1000, $"[EventID]='gone-2',[LåsDatum]=1,[LastModified]='PLAN',[LastModTime]='{old}'")
+        s.AddBooking("PlanA", "PROJ", 1, "Projekt", day, day, 900, 1000, $"[Resurser]=';ANNA;',[EventID]=';ANNA:gone-3;',[LastModified]='PLAN',[LastModTime]='{old}'")
+        Sync(s)
+        Assert.That(s.Events(anna).Select(Function(e) e.Id), [Is].EqualTo({ids(1)}))
+        Assert.That(s.Query("PlanA", "SELECT [Deleted] FROM [ANNA] WHERE [PostID]=3")(0)(0), [Is].True)
+        Assert.That(s.Query("PlanA", "SELECT [EventID],[Deleted] FROM [ANNA] WHERE [PostID]=4")(0), [Is].EqualTo({"", False}))
+        Assert.That(s.Query("PlanA", "SELECT [Resurser],[EventID] FROM [PROJ]")(0), [Is].EqualTo({"", ""}))
+        Assert.That(s.StatusFile("ERR_SM.TXT"), [Is].Empty)
+    End Sub
+
+    <Test>
+    Public Sub LinkedBookingReachesTheCalendarAndLeavesWithTheUser()
+        Dim anna As String = GraphStandIn.NewMailbox()
+        Dim s As New Scenario()
+        s.AddDatabase("PlanA", "ANNA;" & anna)
+        s.Exec("PlanA", Scenario.CalendarTable("PROJ"), "INSERT INTO [Kopplade] ([TabellID]) VALUES ('PROJ')")
+        Dim day As Date = Today.AddDays(6)
+        s.PostEvent(anna, "Eget", day.AddHours(7), day.AddHours(8))
+        s.AddBooking("PlanA", "PROJ", 1, "Projekt", day, day, 900, 1100, "[Resurser]=';BO;ANNA;',[EventID]=';BO:bo-1;'")
+        Sync(s)
+        Dim projekt = s.Events(anna).Single(Function(e) e.Subject = "Projekt")
+        Assert.That(s.Query("PlanA", "SELECT [EventID] FROM [PROJ]")(0)(0), [Is].EqualTo(";BO:bo-1;ANNA:" & projekt.Id & ";"))
+
+        s.Exec("PlanA", "UPDATE [PROJ] SET [Resurser]=';BO;'")
+        Sync(s)
+        Assert.That(s.Events(anna).Select(Function(e) e.Subject), [Is].EqualTo({"Eget"}))
+        Assert.That(s.StatusFile("ERR_SM.TXT"), [Is].Empty)
+    End Sub
+
 End Class
