@@ -8,9 +8,13 @@ Public Class ReadTestTests
     <Test>
     Public Sub ReadTestShowsLiveBookingsAndFilteredEventsInStartOrder()
         Dim mailbox As String = GraphStandIn.NewMailbox()
-        Dim s As New Scenario()
+        Dim s As New Scenario("[VisaLog]=1, [VisaPrg]=1, [KatExcept]='Fika;Semester'")
         s.AddDatabase("PlanA", "ANNA;" & mailbox)
+        s.Exec("PlanA", "INSERT INTO [tblFilter] ([Filternr],[Filternamn]) VALUES (1,'Semester')", "INSERT INTO [tblUppdrag] ([PostID],[Offert]) VALUES (9,1)")
         Dim day As Date = Today.AddDays(7)
+        s.AddBooking("PlanA", "ANNA", 4, "Ledig", day, day, extra:="[Filter]=1")
+        s.AddBooking("PlanA", "ANNA", 5, "Preliminär", day, day, extra:="[PrelBokad]=1")
+        s.AddBooking("PlanA", "ANNA", 6, "Offert", day, day, extra:="[Uppref]=9")
         s.AddBooking("PlanA", "ANNA", 1, "Montage", day.AddDays(2), day.AddDays(2), 800, 1200)
         s.AddBooking("PlanA", "ANNA", 2, "Utbildning", day, day.AddDays(1))
         s.AddBooking("PlanA", "ANNA", 3, "Borttagen", day, day, extra:="[Deleted]=1")
@@ -60,8 +64,8 @@ Public Class ReadTestTests
         s.PostEvent(mailbox, "Synkad", day.AddHours(10), day.AddHours(11), categories:={"Sync"})
         s.PostEvent(mailbox, "Vanlig", day.AddHours(12), day.AddHours(13), location:="Kontoret i Sweden")
         s.PostEvent(mailbox, "Annan", day.AddHours(14), day.AddHours(15))
+        s.Bootstrap()
         gsSynka.ExchangeID = mailbox
-        Settings.SyncDuration = 1
         Settings.KatSynka = ""
         Assert.That(ProgramGraph.ReadAppointmentAsync().Select(Function(a) a.Subject), [Is].EqualTo({"Synkad", "Annan"}))
         Settings.KatSynka = "SYNC"

@@ -22,6 +22,7 @@ Public Class SyncTests
             Dim annaEvents = s.Events(anna)
             Dim montage = annaEvents.Single(Function(e) e.Subject = "Montage")
             Assert.That(s.Query("PlanA", "SELECT [EventID] FROM [ANNA] WHERE [PostID]=1")(0)(0), [Is].EqualTo(montage.Id))
+            Assert.That(montage.ShowAs, [Is].EqualTo(Microsoft.Graph.Models.FreeBusyStatus.Free))
             Dim kund = s.Query("PlanA", "SELECT [Text],[Created],[EventID],[Startkl],[Slutkl] FROM [ANNA] WHERE [PostID]=2")
             Assert.That(kund(0), [Is].EqualTo({"Kundbesök", "Sync", annaEvents.Single(Function(e) e.Subject = "Kundbesök").Id, 1300, 1500}))
             Dim skol = s.Query("PlanA", "SELECT [Text],[EventID],[Resurser],[Uppref] FROM [PROJ]")
@@ -117,6 +118,68 @@ Public Class SyncTests
         Sync(s)
         Assert.That(s.Events(anna).Select(Function(e) e.Subject), [Is].EqualTo({"Eget"}))
         Assert.That(s.StatusFile("ERR_SM.TXT"), [Is].Empty)
+    End Sub
+
+    <Test>
+    Public Sub StartSyncForTheSelectedUserOnly()
+        Dim anna As String = GraphStandIn.NewMailbox(), bo As String = GraphStandIn.NewMailbox()
+        Dim s As New Scenario()
+        s.AddDatabase("PlanA", "ANNA;" & anna, "BO;" & bo)
+        Dim day As Date = Today.AddDays(3)
+        s.PostEvent(anna, "Anna", day.AddHours(8), day.AddHours(9))
+        s.PostEvent(bo, "Bo", day.AddHours(8), day.AddHours(9))
+        s.Bootstrap()
+        s.Form.Show()
+        Try
+            s.Form.cboUsers.SelectedIndex = 2
+            s.Form.BtnStart.PerformClick()
+            Assert.That(s.Form.lblCounter.Text, [Is].EqualTo("1 (2)"))
+        Finally
+            s.Form.Close()
+        End Try
+        Assert.That(s.Query("PlanA", "SELECT [Text] FROM [BO]").Select(Function(r) r(0)), [Is].EqualTo({"Bo"}))
+        Assert.That(s.Query("PlanA", "SELECT COUNT(*) FROM [ANNA]")(0)(0), [Is].EqualTo(0))
+        Assert.That(s.StatusFile("loglast.txt").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Split(";"c)(0).Trim(ChrW(&HFEFF))), [Is].EqualTo({"BO", "COMPLETED"}))
+    End Sub
+
+    <Test>
+    Public Sub RunResumesAfterTheLastUserAndStopsAtTheLicenceCount()
+        Dim users = Enumerable.Range(1, 4).Select(Function(i) GraphStandIn.NewMailbox()).ToArray()
+        Dim s As New Scenario()
+        s.AddDatabase("PlanA", "ANNA;" & users(0), "BO;" & users(1), "CARL;" & users(2), "DORA;" & users(3))
+        Dim day As Date = Today.AddDays(3)
+        For Each mailbox As String In users
+            s.PostEvent(mailbox, "Kalender", day.AddHours(8), day.AddHours(9))
+        Next
+        IO.File.WriteAllText(IO.Path.Combine(s.Data, "STATUS", "loglast.txt"), "ANNA;2026-01-01 10:00:00;2026-01-01 10:00:01;00:00:01; 0;1;0;0;0" & vbCrLf)
+        ' The count is inclusive: with 1, BO and CARL run and DORA does not.
+        Licens.NoTab = 1
+        Sync(s)
+        Dim names = s.StatusFile("loglast.txt").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Split(";"c)(0))
+        Assert.That(names, [Is].EqualTo({"ANNA", "BO", "CARL"}))
+        Assert.That(s.Query("PlanA", "SELECT COUNT(*) FROM [DORA]")(0)(0), [Is].EqualTo(0))
+        Assert.That(s.Query("PlanA", "SELECT COUNT(*) FROM [ANNA]")(0)(0), [Is].EqualTo(0))
+        Assert.That(s.Query("PlanA", "SELECT COUNT(*) FROM [CARL]")(0)(0), [Is].EqualTo(1))
+    End Sub
+
+    <Test>
+    Public Sub UnattendedRunSyncsWithoutTheWindowAndAddsMissingSetupColumns()
+        Dim anna As String = GraphStandIn.NewMailbox()
+        Dim s As New Scenario("[VisaLog]=1, [VisaPrg]=0")
+        s.AddDatabase("PlanA", "ANNA;" & anna)
+        s.Exec("PlanA", "DROP TABLE [tblSetup]", "CREATE TABLE [tblSetup] ([ArbTidStart] SMALLINT NULL)", "INSERT INTO [tblSetup] ([ArbTidStart]) VALUES (16)")
+        Dim day As Date = Today.AddDays(3)
+        s.PostEvent(anna, "Resa", day.AddHours(8), day.AddHours(9))
+        s.AddBooking("PlanA", "ANNA", 1, "Montage", day.AddDays(1), day.AddDays(1))
+        s.Bootstrap()
+        s.RunUnattended()
+        Assert.That(s.Form.Visible, [Is].False)
+        Assert.That(Settings.ArbTidStart, [Is].EqualTo(16))
+        Assert.That(s.Query("PlanA", "SELECT COUNT(*) FROM pragma_table_info('tblSetup') WHERE name='ArbTidSlut'")(0)(0), [Is].EqualTo(1))
+        Assert.That(s.Events(anna).Select(Function(e) e.Subject).OrderBy(Function(x) x), [Is].EqualTo({"Montage", "Resa"}))
+        Assert.That(s.Query("PlanA", "SELECT [Text] FROM [ANNA] ORDER BY [PostID]").Select(Function(r) r(0)), [Is].EqualTo({"Montage", "Resa"}))
+        StringAssert.Contains("Run Sync Master not visible", s.StatusFile("LogSynk.TXT"))
+        StringAssert.EndsWith("COMPLETED" & vbCrLf, s.StatusFile("loglast.txt"))
     End Sub
 
 End Class

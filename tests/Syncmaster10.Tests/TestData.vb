@@ -70,6 +70,7 @@ Public Class Scenario
         Global1.gsGraphURL = GraphStandIn.BaseUrl
         Global1.gsDBList = Nothing
         Global1.Settings = Nothing
+        Global1.OneUserOnly = False
         Global1.Licens = New Structur.LicensType With {.Valid = True, .SyncPrg = True, .NoTab = 50, .Datum = Today.AddYears(1), .Kund = "Test"}
     End Sub
 
@@ -156,6 +157,23 @@ Public Class Scenario
     Public Function Events(mailbox As String) As List(Of Microsoft.Graph.Models.Event)
         Return Calendar().Users(mailbox).Events.GetAsync().GetAwaiter().GetResult().Value
     End Function
+
+    ''' <summary>Program.Main's path when VisaPrg is 0, after Bootstrap.</summary>
+    Public Sub RunUnattended()
+        With Form.cboDatabas.Items
+            .Clear()
+            For i As Integer = 0 To gsDBList.Count - 1
+                .Add(gsDBList(i))
+            Next
+            Form.cboDatabas.SelectedIndex = 0
+            gsSchema = gsDBList(0)
+        End With
+        Settings.ArbTidStart = HämtaSetup16("ArbTidStart")
+        Settings.ArbTidSlut = HämtaSetup16("ArbTidSlut")
+        Settings.TimPerDag = 8
+        Dim service As New SyncService
+        service.StartSynk()
+    End Sub
 
     Public ReadOnly Property Form As Form1
         Get
