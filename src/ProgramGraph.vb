@@ -147,7 +147,8 @@ Module ProgramGraph
 
                 ' Id and ConvertedId both get the Graph id, and an empty subject becomes (no
                 ' subject). ShowAs is stored as the enum name, or as an empty string when the
-                ' value is unset.
+                ' value is unset. An occurrence of a series carries seriesMasterId and is marked
+                ' IsRecurring.
                 Dim appt = New AppointmentType With {
                     .Id = appointment.Id,
                     .ConvertedId = appointment.Id,
@@ -161,7 +162,8 @@ Module ProgramGraph
                     .ShowAs = appointment.ShowAs.ToString(),
                     .LastModifiedDateTime = appointment.LastModifiedDateTime?.ToLocalTime().DateTime,
                     .Sensitivity = appointment.Sensitivity.GetValueOrDefault(),
-                    .IsOnlineMeeting = appointment.IsOnlineMeeting
+                    .IsOnlineMeeting = appointment.IsOnlineMeeting,
+                    .IsRecurring = appointment.SeriesMasterId IsNot Nothing
                 }
                 appointments.Add(appt)
             Next

@@ -950,6 +950,8 @@ Module ProgramSQL
                 Person.checkbox2 = post("Fakturerad")
                 Person.Checkbox3 = post("Checkbox3")
                 Person.Checkbox4 = post("Checkbox4")
+                Person.KundRef = post("Kundref")
+                Person.Ordernr = post("Ordernr") & ""
             End With
         Catch ex As Exception
             LogERR("Error=" & ex.HResult, ex.Message, "HämtaPost")

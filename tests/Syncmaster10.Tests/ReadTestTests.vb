@@ -21,6 +21,7 @@ Public Class ReadTestTests
         s.PostEvent(mailbox, "Privat", day.AddHours(9), day.AddHours(10), isPrivate:=True)
         s.PostEvent(mailbox, "Resa", day.AddHours(11), day.AddHours(12), location:="Sverige")
         s.PostEvent(mailbox, "Möte", day.AddDays(3).AddHours(13), day.AddDays(3).AddHours(14))
+        s.PostEvent(mailbox, "Veckomöte", day.AddHours(15), day.AddHours(16), seriesMasterId:="series-1")
         s.PostEvent(mailbox, "Konferens", day.AddDays(1), day.AddDays(2), allDay:=True)
         s.Bootstrap()
         s.Form.Show()

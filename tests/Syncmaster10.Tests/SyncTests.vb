@@ -105,7 +105,7 @@ Public Class SyncTests
     Public Sub LinkedBookingReachesTheCalendarAndLeavesWithTheUser()
         Dim anna As String = GraphStandIn.NewMailbox()
         Dim s As New Scenario()
-        s.AddDatabase("PlanA", "ANNA;" & anna)
+        s.AddDatabase("PlanA", "Anna;" & anna)
         s.Exec("PlanA", Scenario.CalendarTable("PROJ"), "INSERT INTO [Kopplade] ([TabellID]) VALUES ('PROJ')")
         Dim day As Date = Today.AddDays(6)
         s.PostEvent(anna, "Eget", day.AddHours(7), day.AddHours(8))
@@ -117,6 +117,7 @@ Public Class SyncTests
         s.Exec("PlanA", "UPDATE [PROJ] SET [Resurser]=';BO;'")
         Sync(s)
         Assert.That(s.Events(anna).Select(Function(e) e.Subject), [Is].EqualTo({"Eget"}))
+        Assert.That(s.Query("PlanA", "SELECT [EventID] FROM [PROJ]")(0)(0), [Is].EqualTo(";BO:bo-1;"))
         Assert.That(s.StatusFile("ERR_SM.TXT"), [Is].Empty)
     End Sub
 
@@ -180,6 +181,25 @@ Public Class SyncTests
         Assert.That(s.Query("PlanA", "SELECT [Text] FROM [ANNA] ORDER BY [PostID]").Select(Function(r) r(0)), [Is].EqualTo({"Montage", "Resa"}))
         StringAssert.Contains("Run Sync Master not visible", s.StatusFile("LogSynk.TXT"))
         StringAssert.EndsWith("COMPLETED" & vbCrLf, s.StatusFile("loglast.txt"))
+    End Sub
+
+    <Test>
+    Public Sub NotesGetCustomerAndProjectDataWhenDataToNoteIsOn()
+        Dim anna As String = GraphStandIn.NewMailbox()
+        Dim s As New Scenario("[VisaLog]=1, [VisaPrg]=1, [DataToNote]=1, [DescToNote]=1")
+        s.AddDatabase("PlanA", "ANNA;" & anna)
+        s.Exec("PlanA", "INSERT INTO [tblUppdrag] ([PostID],[UppdragTxt],[ProjektID],[Beskrivning],[ProjektPL]) VALUES (7,'1234 Skolan','P-1234','Nytt tak',2)",
+               "INSERT INTO [tblProjektPL] ([PostID],[Namn]) VALUES (2,'Pia')",
+               "INSERT INTO [tblKunder] ([PostID],[Kundnummer],[Kund],[Ort]) VALUES (3,'K-9','Skolan AB','Lund')")
+        Dim day As Date = Today.AddDays(2)
+        s.PostEvent(anna, "Annat", day.AddHours(7), day.AddHours(8))
+        s.AddBooking("PlanA", "ANNA", 1, "Takbyte", day, day, 800, 1600, "[Anteckning]='Ta med stege',[Uppref]=7,[Kundref]=3,[Ordernr]='O-5',[Planned]=480")
+        Sync(s)
+        Dim note As String = s.Events(anna).Single(Function(e) e.Subject = "Takbyte").Body.Content
+        Assert.That(note.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries),
+                    [Is].EqualTo({"Ta med stege", "[Kunddata]", "Nytt tak", "Kundnr: K-9", "Kund: Skolan AB", "Adress: ", "Postadress:  Lund", "Kontakt: ",
+                                  "Tel arb: ", "Order nr: O-5", "Projekt nr: P-1234", "Projekt: 1234 Skolan", "Projektledare: Pia", "Planerad tid: 8 h", "Info:"}))
+        Assert.That(s.StatusFile("ERR_SM.TXT"), [Is].Empty)
     End Sub
 
 End Class

@@ -138,13 +138,15 @@ Public Class Scenario
 
     ''' <summary>Creates an event in a mailbox through the program's own Graph client.</summary>
     Public Function PostEvent(mailbox As String, subject As String, start As Date, slut As Date, Optional allDay As Boolean = False,
-                              Optional location As String = "", Optional isPrivate As Boolean = False, Optional categories As String() = Nothing) As String
+                              Optional location As String = "", Optional isPrivate As Boolean = False, Optional categories As String() = Nothing, Optional body As String = "",
+                              Optional seriesMasterId As String = Nothing) As String
         Dim e As New Microsoft.Graph.Models.Event With {
             .Subject = subject, .IsAllDay = allDay,
             .Start = New Microsoft.Graph.Models.DateTimeTimeZone With {.DateTime = start.ToString("yyyy-MM-ddTHH:mm:ss"), .TimeZone = "W. Europe Standard Time"},
             .End = New Microsoft.Graph.Models.DateTimeTimeZone With {.DateTime = slut.ToString("yyyy-MM-ddTHH:mm:ss"), .TimeZone = "W. Europe Standard Time"},
             .Location = New Microsoft.Graph.Models.Location With {.DisplayName = location},
-            .Categories = If(categories, New String() {}).ToList(),
+            .Categories = If(categories, New String() {}).ToList(), .SeriesMasterId = seriesMasterId,
+            .Body = New Microsoft.Graph.Models.ItemBody With {.ContentType = Microsoft.Graph.Models.BodyType.Text, .Content = body},
             .Sensitivity = If(isPrivate, Microsoft.Graph.Models.Sensitivity.Private, Microsoft.Graph.Models.Sensitivity.Normal)}
         Return Calendar().Users(mailbox).Events.PostAsync(e).GetAwaiter().GetResult().Id
     End Function
