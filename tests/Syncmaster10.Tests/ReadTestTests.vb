@@ -65,10 +65,15 @@ Public Class ReadTestTests
         s.PostEvent(mailbox, "Synkad", day.AddHours(10), day.AddHours(11), categories:={"Sync"})
         s.PostEvent(mailbox, "Vanlig", day.AddHours(12), day.AddHours(13), location:="Kontoret i Sweden")
         s.PostEvent(mailbox, "Annan", day.AddHours(14), day.AddHours(15))
+        ' Ten more make a second page, read through @odata.nextLink.
+        For i As Integer = 1 To 10
+            s.PostEvent(mailbox, "Dag " & i, day.AddDays(i).AddHours(8), day.AddDays(i).AddHours(9))
+        Next
         s.Bootstrap()
         gsSynka.ExchangeID = mailbox
         Settings.KatSynka = ""
-        Assert.That(ProgramGraph.ReadAppointmentAsync().Select(Function(a) a.Subject), [Is].EqualTo({"Synkad", "Annan"}))
+        Assert.That(ProgramGraph.ReadAppointmentAsync().Select(Function(a) a.Subject),
+                    [Is].EqualTo({"Synkad", "Annan"}.Concat(Enumerable.Range(1, 10).Select(Function(i) "Dag " & i))))
         Settings.KatSynka = "SYNC"
         Dim synced = ProgramGraph.ReadAppointmentAsync()
         Assert.That(synced.Select(Function(a) a.Subject), [Is].EqualTo({"Synkad"}))
