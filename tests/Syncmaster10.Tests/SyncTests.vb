@@ -1,10 +1,6 @@
 <TestFixture>
 Public Class SyncTests
 
-    Private Shared Function Rows(s As Scenario, db As String, sql As String) As List(Of Object())
-        Return s.Query(db, sql)
-    End Function
-
     <Test>
     Public Sub StartSyncForAllUsers()
         Dim anna As String = GraphStandIn.NewMailbox(), bo As String = GraphStandIn.NewMailbox()

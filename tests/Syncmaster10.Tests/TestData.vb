@@ -15,12 +15,19 @@ Public Module TestData
         Return dir
     End Function
 
+    Public Function Schema() As String
+        Return File.ReadAllText(Path.Combine(TestContext.CurrentContext.TestDirectory, "Database", "schema.sql"))
+    End Function
+
     ''' <summary>Creates server\database.db from the schema, then runs the extra SQL.</summary>
     Public Sub CreateDatabase(server As String, database As String, ParamArray sql As String())
-        Dim schema As String = File.ReadAllText(Path.Combine(TestContext.CurrentContext.TestDirectory, "Database", "schema.sql"))
+        Exec(server, database, {Schema()}.Concat(sql).ToArray())
+    End Sub
+
+    Public Sub Exec(server As String, database As String, ParamArray sql As String())
         Using c As New SqliteConnection("Data Source=" & Path.Combine(server, database & ".db") & ";Journal Mode=WAL")
             c.Open()
-            For Each statement As String In {schema}.Concat(sql)
+            For Each statement As String In sql
                 Using cmd As SqliteCommand = c.CreateCommand()
                     cmd.CommandText = statement
                     cmd.ExecuteNonQuery()
@@ -87,20 +94,12 @@ Public Class Scenario
     End Sub
 
     Public Shared Function CalendarTable(name As String) As String
-        Dim schema As String = File.ReadAllText(Path.Combine(TestContext.CurrentContext.TestDirectory, "Database", "schema.sql"))
-        Return schema.Substring(schema.IndexOf("CREATE TABLE [tblKalender]")).Replace("[tblKalender]", "[" & name & "]")
+        Dim sql As String = TestData.Schema()
+        Return sql.Substring(sql.IndexOf("CREATE TABLE [tblKalender]")).Replace("[tblKalender]", "[" & name & "]")
     End Function
 
     Public Sub Exec(database As String, ParamArray sql As String())
-        Using c As New SqliteConnection("Data Source=" & Path.Combine(Server, database & ".db") & ";Journal Mode=WAL")
-            c.Open()
-            For Each statement As String In sql
-                Using cmd As SqliteCommand = c.CreateCommand()
-                    cmd.CommandText = statement
-                    cmd.ExecuteNonQuery()
-                End Using
-            Next
-        End Using
+        TestData.Exec(Server, database, sql)
     End Sub
 
     Public Function Query(database As String, sql As String) As List(Of Object())
