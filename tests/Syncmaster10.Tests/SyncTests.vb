@@ -32,7 +32,8 @@ Public Class SyncTests
             s.Form.BtnStart.PerformClick()
             Dim log As String() = s.StatusFile("LogSynk.TXT").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
             Dim results = log.Where(Function(l) l.Contains("Result:")).Select(Function(l) l.Substring(l.IndexOf("Result:"))).ToArray()
-            Assert.That(results.Skip(2), [Is].EqualTo({"Result:   ADD=0   MOD=0   DEL=0", "Result:   ADD=0   MOD=0   DEL=0"}))
+            Assert.That(results, [Is].EqualTo({"Result:   ADD=2   MOD=0   DEL=0", "Result:   ADD=1   MOD=0   DEL=0",
+                                               "Result:   ADD=0   MOD=0   DEL=0", "Result:   ADD=0   MOD=0   DEL=0"}))
             Assert.That(s.StatusFile("ERR_SM.TXT"), [Is].Empty)
         Finally
             s.Form.Close()
