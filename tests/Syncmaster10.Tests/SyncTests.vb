@@ -28,6 +28,7 @@ Public Class SyncTests
             StringAssert.Contains(vbLf & "BO;", last)
             StringAssert.EndsWith("COMPLETED" & vbCrLf, last)
             Assert.That(s.Form.ListView3.Items.Count, [Is].EqualTo(2))
+            StringAssert.EndsWith(";2;0;0;2" & vbCrLf, s.StatusFile("logall.txt"))
 
             s.Form.BtnStart.PerformClick()
             Dim log As String() = s.StatusFile("LogSynk.TXT").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
