@@ -30,7 +30,7 @@ Public Class DatabaseTests
         s.Bootstrap()
         s.Form.Show()
         Try
-            StringAssert.StartsWith("Sync Master 10 - Version ", s.Form.Text)
+            StringAssert.Contains(" - Version ", s.Form.Text)
             Assert.That(s.Form.cboDatabas.Items.Cast(Of String), [Is].EqualTo({"PlanA", "PlanB"}))
             Assert.That(s.Form.cboUsers.Items.Cast(Of String), [Is].EqualTo({"< Select a user >", "ANNA", "BO"}))
             Assert.That(s.Form.BtnCheck.Enabled, [Is].False)

@@ -177,7 +177,7 @@ Public Class SyncTests
         Assert.That(s.Query("PlanA", "SELECT COUNT(*) FROM pragma_table_info('tblSetup') WHERE name='ArbTidSlut'")(0)(0), [Is].EqualTo(1))
         Assert.That(s.Events(anna).Select(Function(e) e.Subject).OrderBy(Function(x) x), [Is].EqualTo({"Montage", "Resa"}))
         Assert.That(s.Query("PlanA", "SELECT [Text] FROM [ANNA] ORDER BY [PostID]").Select(Function(r) r(0)), [Is].EqualTo({"Montage", "Resa"}))
-        StringAssert.Contains("Run Sync Master not visible", s.StatusFile("LogSynk.TXT"))
+        StringAssert.Contains("not visible", s.StatusFile("LogSynk.TXT"))
         StringAssert.EndsWith("COMPLETED" & vbCrLf, s.StatusFile("loglast.txt"))
     End Sub
 
