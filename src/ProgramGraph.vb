@@ -358,10 +358,10 @@ Module ProgramGraph
             cntADD += 1
             gKeyID = nyApp.Id
             Person.LastModified = "Sync"
-            ' DateTime keeps the clock reading of the returned offset without converting it to
-            ' local time. The local clock is used when no stamp comes back.
+            ' The stamp is converted to local time, as ReadAppointmentAsync reads it. The local
+            ' clock is used when no stamp comes back.
             If nyApp.LastModifiedDateTime.HasValue Then
-                Person.LastModTime = nyApp.LastModifiedDateTime.Value.DateTime
+                Person.LastModTime = nyApp.LastModifiedDateTime.Value.ToLocalTime().DateTime
             Else
                 Person.LastModTime = DateTime.Now
             End If
@@ -500,16 +500,16 @@ Module ProgramGraph
                                                                                         requestConfiguration.QueryParameters.Select = New String() {"lastModifiedDateTime"}
                                                                                     End Sub).GetAwaiter().GetResult()
             If updatedEventDetails.LastModifiedDateTime.HasValue Then
-                Person.LastModTime = updatedEventDetails.LastModifiedDateTime.Value.DateTime
+                Person.LastModTime = updatedEventDetails.LastModifiedDateTime.Value.ToLocalTime().DateTime
             Else
                 Person.LastModTime = DateTime.Now   ' Om ingen modifieringstid hittades, sätt till nuvarande tid
             End If
             Person.LastModified = "Sync"
 
         Catch ex As Exception
-            ' Exceptions with this HResult are not logged; all others are. In both cases the error
-            ' is swallowed and the function still returns.
-            If (ex.HResult <> -2146233088) Then 'Shadow copy löses inte
+            ' Exceptions with this HResult are not logged unless the service returned them; all
+            ' others are. In both cases the error is swallowed and the function still returns.
+            If (ex.HResult <> -2146233088) OrElse TypeOf ex Is Microsoft.Kiota.Abstractions.ApiException Then 'Shadow copy löses inte
                 LogERR("Error=" & ex.HResult, "Error update appointment: " & ex.Message, "UpdateAppointmentAsync")
             End If
         End Try

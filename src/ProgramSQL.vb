@@ -381,7 +381,7 @@ Module ProgramSQL
         Catch ex As SqlException
             LogERR("Error=" & ex.HResult, ex.Message, "HämtaProjektnamn")
         Finally
-            myReader.Close()
+            If myReader IsNot Nothing Then myReader.Close()
             con.Close()
         End Try
     End Function
@@ -462,7 +462,7 @@ Module ProgramSQL
         Catch ex As Exception
             LogERR("Error=" & ex.HResult, ex.Message, "HämtaProjektDesc")
         Finally
-            myReader.Close()
+            If myReader IsNot Nothing Then myReader.Close()
             con.Close()
         End Try
     End Function
@@ -493,7 +493,7 @@ Module ProgramSQL
         Catch ex As Exception
             LogERR("Error=" & ex.HResult, ex.Message, "ProjektStatusOffert")
         Finally
-            myReader.Close()
+            If myReader IsNot Nothing Then myReader.Close()
             con.Close()
         End Try
     End Function
@@ -525,7 +525,7 @@ Module ProgramSQL
         Catch ex As IOException
             LogERR("Error=" & ex.HResult, ex.Message, "HämtaProjektID")
         Finally
-            myReader.Close()
+            If myReader IsNot Nothing Then myReader.Close()
             con.Close()
         End Try
     End Function
@@ -575,7 +575,7 @@ Module ProgramSQL
         Catch ex As Exception
             LogERR("Error=" & ex.HResult, ex.Message, "HämtaProjektPL")
         Finally
-            myReader.Close()
+            If myReader IsNot Nothing Then myReader.Close()
             con.Close()
         End Try
     End Function
@@ -713,8 +713,8 @@ Module ProgramSQL
         ' Finds a non-deleted project whose UppdragTxt starts with the trimmed number followed by
         ' a space. "1234" becomes the pattern "1234 %", which matches "1234 Skola" but not "12345
         ' Skola" or "1234" alone. On a match, both ByRef arguments are replaced with the full
-        ' UppdragTxt and Tabell of the last matching row. Any exception is swallowed and the index
-        ' found so far is returned.
+        ' UppdragTxt and Tabell of the last matching row. Any exception is logged and the index
+        ' found so far is returned. The shared myReader and myConn are closed at the end.
         Dim Index As Integer = 0
         Projektnummer = Trim(Projektnummer)
         Try
@@ -731,6 +731,10 @@ Module ProgramSQL
                 TabellUpp = myReader("Tabell")
             End While
         Catch ex As Exception
+            LogERR("Error=" & ex.HResult, ex.Message, "SökProjektnamn")
+        Finally
+            If myReader IsNot Nothing Then myReader.Close()
+            myConn.Close()
         End Try
         Return Index
     End Function
@@ -758,19 +762,19 @@ Module ProgramSQL
                 Info = Info & "Kundnr: " & myReader("Kundnummer") & vbCrLf
                 Info = Info & "Kund: " & myReader("Kund") & vbCrLf
                 Info = Info & "Adress: " & myReader("Adress") & vbCrLf
-                If myReader("Adress2").Length > 0 Then Info = Info & "Adress2: " & myReader("Adress2") & vbCrLf
+                If (myReader("Adress2") & "").Length > 0 Then Info = Info & "Adress2: " & myReader("Adress2") & vbCrLf
                 Info = Info & "Postadress: " & myReader("Postnr") & " " & myReader("Ort") & vbCrLf
                 Info = Info & "Kontakt: " & myReader("Kontakt") & "" & vbCrLf
                 Info = Info & "Tel arb: " & myReader("Tel arbete") & "" & vbCrLf
-                If myReader("Tel mobil").Length > 0 Then Info = Info & "Tel mob: " & myReader("Tel mobil") & vbCrLf
-                If myReader("Epost").Length > 0 Then Info = Info & "Epost: " & myReader("Epost") & vbCrLf
+                If (myReader("Tel mobil") & "").Length > 0 Then Info = Info & "Tel mob: " & myReader("Tel mobil") & vbCrLf
+                If (myReader("Epost") & "").Length > 0 Then Info = Info & "Epost: " & myReader("Epost") & vbCrLf
                 Info = Info & vbCrLf
             End While
             Kundinfo = Info
         Catch ex As SqlException
             LogERR("Error=" & ex.HResult, ex.Message, "Kundinfo")
         Finally
-            myReader.Close()
+            If myReader IsNot Nothing Then myReader.Close()
             con.Close()
         End Try
     End Function
@@ -1174,6 +1178,8 @@ Module ProgramSQL
             Else
                 LogERR("Error=" & ex.HResult, ex.Message, "HämtaSetup16")
             End If
+        Finally
+            myConn.Close()
         End Try
     End Function
     ''' <summary>

@@ -101,6 +101,9 @@ Module RunSynk
             Logg.LogERR($"Error={ex.HResult}", ex.Message, "LoadListUsers")
         Catch ex As Exception
             Logg.LogERR($"Error={ex.HResult}", ex.Message, "LoadListUsers")
+        Finally
+            If myReader IsNot Nothing Then myReader.Close()
+            myConn.Close()
         End Try
     End Sub
 

@@ -131,9 +131,9 @@ Module Startup
 
 
     ''' <summary>
-    ''' Fills listTab with every name from INFORMATION_SCHEMA.TABLES, which includes views, minus
-    ''' the names KollaSystemtabell excludes. The list is cleared first, so on failure it holds only
-    ''' what was added before the error.
+    ''' Fills listTab with every base table name from INFORMATION_SCHEMA.TABLES, views left out,
+    ''' minus the names KollaSystemtabell excludes. The list is cleared first, so on failure it
+    ''' holds only what was added before the error.
     ''' </summary>
     Sub GetAllTables(listTab As List(Of String))
 
@@ -145,7 +145,7 @@ Module Startup
                 myConn.Open()
             End If
 
-            Dim adapter As New SqlDataAdapter("SELECT [Table_Name] FROM INFORMATION_SCHEMA.TABLES", myConn)
+            Dim adapter As New SqlDataAdapter("SELECT [Table_Name] FROM INFORMATION_SCHEMA.TABLES WHERE [TABLE_TYPE] = 'BASE TABLE'", myConn)
 
 
             Using dsTable As New DataSet

@@ -1040,6 +1040,9 @@ Module modSynka
             myReader.Close()
             myConn.Close()
         Catch ex As System.IO.IOException
+        Finally
+            If myReader IsNot Nothing Then myReader.Close()
+            myConn.Close()
         End Try
         If Ledig Then Frånvaro = 1 Else Frånvaro = 0
         Return Frånvaro
@@ -1068,17 +1071,17 @@ Module modSynka
                 ' Om EventID inte inleds med ";" leta fram det första semikolonet och klipp bort allt före
                 If Not EventID.StartsWith(";") Then
                     ' Text before the first ";" is dropped, so "x;R2:abc;" becomes ";R2:abc;".
-                    ' With no ";" at all, the result is an empty string, not a new pair.
+                    ' With no ";" at all, the result is the new pair alone.
                     startIndex = EventID.IndexOf(";"c)
                     If startIndex >= 0 Then
                         EventID = EventID.Substring(startIndex)
                     Else
-                        Return ""
+                        Return ";" & gsSynka.User.ToUpperInvariant() & ":" & gKeyID & ";"
                     End If
                 End If
 
-                ' Om strängen enbart består av ";", returnera tom sträng
-                If EventID = ";" Then Return ""
+                ' Om strängen enbart består av ";", returnera bara den aktuella sammansättningen
+                If EventID = ";" Then Return ";" & gsSynka.User.ToUpperInvariant() & ":" & gKeyID & ";"
 
                 ' Definiera den förväntade uppdateringen
                 expectedKey = ";" & gsSynka.User.ToUpperInvariant() & ":" & gKeyID & ";"

@@ -174,6 +174,10 @@ Namespace Microsoft.Data.SqlClient
             If Connection Is Nothing OrElse Connection.State <> ConnectionState.Open Then
                 Throw New InvalidOperationException("The command requires an open and available Connection. The connection's current state is closed.")
             End If
+            ' As on SQL Server without MARS, a connection runs no command while a reader is open on it.
+            If Connection.Readers.Count > 0 Then
+                Throw New InvalidOperationException("There is already an open DataReader associated with this Connection which must be closed first.")
+            End If
             Dim c As SqliteCommand = Connection.Inner.CreateCommand()
             ' Parameter names are matched without regard to case, as on SQL Server.
             c.CommandText = Regex.Replace(Translate(CommandText), "@\w+",
@@ -191,7 +195,7 @@ Namespace Microsoft.Data.SqlClient
             Dim top As Match = Regex.Match(sql, "^\s*SELECT\s+TOP\s+(\d+)\s", RegexOptions.IgnoreCase)
             If top.Success Then sql = "SELECT " & sql.Substring(top.Length) & " LIMIT " & top.Groups(1).Value
             sql = Regex.Replace(sql, "INFORMATION_SCHEMA\.TABLES",
-                "(SELECT name COLLATE NOCASE AS TABLE_NAME FROM sqlite_master WHERE type IN ('table','view') AND name NOT LIKE 'sqlite%')", RegexOptions.IgnoreCase)
+                "(SELECT name COLLATE NOCASE AS TABLE_NAME, CASE type WHEN 'view' THEN 'VIEW' ELSE 'BASE TABLE' END AS TABLE_TYPE FROM sqlite_master WHERE type IN ('table','view') AND name NOT LIKE 'sqlite%')", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "INFORMATION_SCHEMA\.COLUMNS",
                 "(SELECT m.name COLLATE NOCASE AS TABLE_NAME, p.name COLLATE NOCASE AS COLUMN_NAME FROM sqlite_master m JOIN pragma_table_info(m.name) p WHERE m.type = 'table')", RegexOptions.IgnoreCase)
             Return Regex.Replace(sql, "(?<=')\s*\+\s*(?=@)|(?<=@\w+)\s*\+\s*(?=')", " || ")

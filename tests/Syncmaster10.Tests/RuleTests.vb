@@ -32,6 +32,10 @@ Public Class RuleTests
         Assert.That(SparaEntryIDKopplad(), [Is].EqualTo(";U1:k9;"))
         Person.EventID = "x;R2:abc;"
         Assert.That(SparaEntryIDKopplad(), [Is].EqualTo(";R2:abc;U1:k9;"))
+        Person.EventID = "abc"
+        Assert.That(SparaEntryIDKopplad(), [Is].EqualTo(";U1:k9;"))
+        Person.EventID = ";"
+        Assert.That(SparaEntryIDKopplad(), [Is].EqualTo(";U1:k9;"))
         Person.EventID = ";U1:k9;R2:abc;"
         Assert.That(SparaEntryIDKopplad(), [Is].EqualTo(";U1:k9;R2:abc;"))
     End Sub

@@ -11,6 +11,7 @@ Public Class SyncTests
         s.AddBooking("PlanA", "ANNA", 1, "Montage", day, day, 800, 1200)
         s.PostEvent(anna, "Kundbesök", day.AddDays(1).AddHours(13), day.AddDays(1).AddHours(15))
         s.PostEvent(bo, "Skolbesök", day.AddDays(2).AddHours(9), day.AddDays(2).AddHours(10), location:="1234 Skolan")
+        s.PostEvent(bo, "Skolmöte", day.AddDays(3).AddHours(9), day.AddDays(3).AddHours(10), location:="1234")
         s.Bootstrap()
         s.Form.Show()
         Try
@@ -21,8 +22,10 @@ Public Class SyncTests
             Assert.That(montage.ShowAs, [Is].EqualTo(Microsoft.Graph.Models.FreeBusyStatus.Free))
             Dim kund = s.Query("PlanA", "SELECT [Text],[Created],[EventID],[Startkl],[Slutkl] FROM [ANNA] WHERE [PostID]=2")
             Assert.That(kund(0), [Is].EqualTo({"Kundbesök", "Sync", annaEvents.Single(Function(e) e.Subject = "Kundbesök").Id, 1300, 1500}))
-            Dim skol = s.Query("PlanA", "SELECT [Text],[EventID],[Resurser],[Uppref] FROM [PROJ]")
+            Dim skol = s.Query("PlanA", "SELECT [Text],[EventID],[Resurser],[Uppref] FROM [PROJ] ORDER BY [PostID]")
             Assert.That(skol(0), [Is].EqualTo({"Skolbesök", ";BO:" & s.Events(bo)(0).Id & ";", ";BO;", 7}))
+            Assert.That(skol(1), [Is].EqualTo({"Skolmöte", ";BO:" & s.Events(bo)(1).Id & ";", ";BO;", 7}))
+            Assert.That(CDate(s.Query("PlanA", "SELECT [LastModTime] FROM [ANNA] WHERE [PostID]=1")(0)(0)), [Is].EqualTo(montage.LastModifiedDateTime.Value.LocalDateTime).Within(1).Seconds)
             Dim last As String = s.StatusFile("loglast.txt")
             StringAssert.StartsWith(ChrW(&HFEFF) & "ANNA;", last)
             StringAssert.Contains(vbLf & "BO;", last)
@@ -33,7 +36,7 @@ Public Class SyncTests
             s.Form.BtnStart.PerformClick()
             Dim log As String() = s.StatusFile("LogSynk.TXT").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
             Dim results = log.Where(Function(l) l.Contains("Result:")).Select(Function(l) l.Substring(l.IndexOf("Result:"))).ToArray()
-            Assert.That(results, [Is].EqualTo({"Result:   ADD=2   MOD=0   DEL=0", "Result:   ADD=1   MOD=0   DEL=0",
+            Assert.That(results, [Is].EqualTo({"Result:   ADD=2   MOD=0   DEL=0", "Result:   ADD=2   MOD=0   DEL=0",
                                                "Result:   ADD=0   MOD=0   DEL=0", "Result:   ADD=0   MOD=0   DEL=0"}))
             Assert.That(s.StatusFile("ERR_SM.TXT"), [Is].Empty)
         Finally
@@ -77,6 +80,10 @@ Public Class SyncTests
         Assert.That({subjects(ids(0)), subjects(ids(2))}, [Is].EqualTo({"Montage ny", "Möte planerat"}))
         Assert.That(s.Query("PlanA", "SELECT [Text],[Startkl],[Slutkl],[LastModified] FROM [ANNA] WHERE [PostID]=2")(0), [Is].EqualTo({"Städning ändrad", 800, 1000, "ANNA"}))
         Assert.That(s.StatusFile("ERR_SM.TXT"), [Is].Empty)
+        Dim pushed As Date = Task.Run(Function() UpdateAppointmentAsync(ids(0))).GetAwaiter().GetResult()
+        Assert.That(pushed, [Is].EqualTo(s.Events(anna).Single(Function(e) e.Id = ids(0)).LastModifiedDateTime.Value.LocalDateTime).Within(1).Seconds)
+        Task.Run(Function() UpdateAppointmentAsync("gone-1")).GetAwaiter().GetResult()
+        StringAssert.Contains("Error update appointment", s.StatusFile("ERR_SM.TXT"))
     End Sub
 
     <Test>
@@ -166,7 +173,8 @@ Public Class SyncTests
         Dim anna As String = GraphStandIn.NewMailbox()
         Dim s As New Scenario("[VisaLog]=1, [VisaPrg]=0")
         s.AddDatabase("PlanA", "ANNA;" & anna)
-        s.Exec("PlanA", "DROP TABLE [tblSetup]", "CREATE TABLE [tblSetup] ([ArbTidStart] SMALLINT NULL)", "INSERT INTO [tblSetup] ([ArbTidStart]) VALUES (16)")
+        s.Exec("PlanA", "DROP TABLE [tblSetup]", "CREATE TABLE [tblSetup] ([ArbTidStart] SMALLINT NULL)", "INSERT INTO [tblSetup] ([ArbTidStart]) VALUES (16)",
+               "CREATE VIEW [vEpost] AS SELECT * FROM [tblEpost]", "CREATE TABLE [Extra] ([PostID] INT)")
         Dim day As Date = Today.AddDays(3)
         s.PostEvent(anna, "Resa", day.AddHours(8), day.AddHours(9))
         s.AddBooking("PlanA", "ANNA", 1, "Montage", day.AddDays(1), day.AddDays(1))
@@ -175,6 +183,7 @@ Public Class SyncTests
         Assert.That(s.Form.Visible, [Is].False)
         Assert.That(Settings.ArbTidStart, [Is].EqualTo(16))
         Assert.That(s.Query("PlanA", "SELECT COUNT(*) FROM pragma_table_info('tblSetup') WHERE name='ArbTidSlut'")(0)(0), [Is].EqualTo(1))
+        Assert.That(s.Query("PlanA", "SELECT COUNT(*) FROM pragma_table_info('Extra') WHERE name='EventID'")(0)(0), [Is].EqualTo(1))
         Assert.That(s.Events(anna).Select(Function(e) e.Subject).OrderBy(Function(x) x), [Is].EqualTo({"Montage", "Resa"}))
         Assert.That(s.Query("PlanA", "SELECT [Text] FROM [ANNA] ORDER BY [PostID]").Select(Function(r) r(0)), [Is].EqualTo({"Montage", "Resa"}))
         StringAssert.Contains("not visible", s.StatusFile("LogSynk.TXT"))
@@ -188,7 +197,7 @@ Public Class SyncTests
         s.AddDatabase("PlanA", "ANNA;" & anna)
         s.Exec("PlanA", "INSERT INTO [tblUppdrag] ([PostID],[UppdragTxt],[ProjektID],[Beskrivning],[ProjektPL]) VALUES (7,'1234 Skolan','P-1234','Nytt tak',2)",
                "INSERT INTO [tblProjektPL] ([PostID],[Namn]) VALUES (2,'Pia')",
-               "INSERT INTO [tblKunder] ([PostID],[Kundnummer],[Kund],[Ort]) VALUES (3,'K-9','Skolan AB','Lund')")
+               "INSERT INTO [tblKunder] ([PostID],[Kundnummer],[Kund],[Ort],[Adress2]) VALUES (3,'K-9','Skolan AB','Lund',NULL)")
         Dim day As Date = Today.AddDays(2)
         s.PostEvent(anna, "Annat", day.AddHours(7), day.AddHours(8))
         s.AddBooking("PlanA", "ANNA", 1, "Takbyte", day, day, 800, 1600, "[Anteckning]='Ta med stege',[Uppref]=7,[Kundref]=3,[Ordernr]='O-5',[Planned]=480")
