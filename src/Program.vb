@@ -129,8 +129,7 @@ Module Program
         'Läs in sync settings
         Try
             ConnectToDB_EP()
-            ' State 0 is Closed, so an already open connection is reused.
-            If ConnEP.State = 0 Then ConnEP.Open()
+            If ConnEP.State = ConnectionState.Closed Then ConnEP.Open()
             If ConnEP.State = ConnectionState.Open Then
 
                 'Läs in databaser

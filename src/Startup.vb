@@ -152,11 +152,9 @@ Module Startup
                 adapter.Fill(dsTable)
 
                 Dim Index As Integer
-                Dim start As Integer = 0
-                Dim stop_renamed = dsTable.Tables(0).Rows.Count - 1
                 Dim TableID As String
 
-                For Index = start To stop_renamed
+                For Index = 0 To dsTable.Tables(0).Rows.Count - 1
 
                     ' The cell is assigned to a String through implicit conversion.
                     TableID = dsTable.Tables(0).Rows(Index)("Table_Name")
