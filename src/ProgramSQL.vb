@@ -21,7 +21,6 @@ Module ProgramSQL
         Dim slutkl As Integer
         Dim LastMod As Date
         Dim T As Date
-        Dim mitm As ListViewItem = New ListViewItem
         Dim EventText, ResText As String
         Dim pos1, pos2 As Integer
         Dim Senast As String
@@ -296,7 +295,6 @@ Module ProgramSQL
             ' of ImageList1.
             For i As Integer = 0 To Form1.ListEP.Items.Count - 1
                 If Form1.ListEP.Items(i).SubItems(6).Text = "True" Then
-                    mitm.ImageIndex = 0
                     Form1.ListEP.Items(i).ImageIndex = 0
                 End If
             Next i
@@ -813,9 +811,8 @@ Module ProgramSQL
     ''' then set to "" by the gap-filling loop.
     ''' </summary>
     Public Sub LaddaKategorier()
-        Dim Index, Num, Check As Integer
+        Dim Index, Num As Integer
         Num = 0
-        Check = 0
 
         Try
             Connect.ConnectToDB()   ' Ansluter till databasen
@@ -825,7 +822,6 @@ Module ProgramSQL
             myCmd.CommandText = "SELECT [Filternr],[Filternamn] FROM [tblFilter] ORDER BY [Filternr]"
             myReader = myCmd.ExecuteReader()
             While myReader.Read
-                Check = Check + 1
                 Index = myReader.GetInt16(0)
                 If Index > Num Then
                     ReDim Preserve NamnKategori(Index)
@@ -1094,7 +1090,6 @@ Module ProgramSQL
     Public Sub SparaEntryIDNy(TabellID As String, PostID As Integer)
         Try
             ' *** Sätt tiden om den saknas
-            If Person.LastModTime = Nothing Then Person.LastModTime = Now
             If Person.LastModTime = Nothing Then Person.LastModTime = Now
 
             Connect.ConnectToDB()   ' Ansluter till databasen
