@@ -90,7 +90,7 @@ Module ProgramGraph
             If response.Value IsNot Nothing Then allAppointments.AddRange(response.Value)
 
             ' Hantera paginering
-            while response.OdataNextLink IsNot Nothing
+            While response.OdataNextLink IsNot Nothing
                 ' Each next link already carries the query and the paging position, so it is
                 ' requested as it stands until no next link comes back.
                 response = graphClient.Users(gsSynka.ExchangeID).Calendar.CalendarView.WithUrl(response.OdataNextLink).GetAsync().GetAwaiter().GetResult()
@@ -221,7 +221,7 @@ Module ProgramGraph
     ''' Deletes the event with the given Graph id. Any failure, including an id that no longer
     ''' exists, is logged and swallowed, so the caller gets no signal.
     ''' </summary>
-    Public Sub DelAppointmentAsync(EventID as string)
+    Public Sub DelAppointmentAsync(EventID As String)
         Dim graphClient = GetGraphServiceClient(New String() {"https://graph.microsoft.com/.default"})
         Try
             graphClient.Users(gsSynka.ExchangeID).Events(EventID).DeleteAsync().GetAwaiter().GetResult()
@@ -236,31 +236,31 @@ Module ProgramGraph
     ''' new Graph id in gKeyID and marks Person as synced. On failure it only logs and leaves those
     ''' values unchanged.
     ''' </summary>
-    Public Async Function AddAppointmentAsync() As task
+    Public Async Function AddAppointmentAsync() As Task
         Dim graphClient = GetGraphServiceClient(New String() {"https://graph.microsoft.com/.default"})
-        Dim Anteckning As string = ""
-        Dim Projektnamn As string = ""
-        Dim HelaDagen as boolean
-        Dim ReminderOnOff As boolean 
-        Dim start As DateTime 
-        Dim slut As DateTime 
+        Dim Anteckning As String = ""
+        Dim Projektnamn As String = ""
+        Dim HelaDagen As Boolean
+        Dim ReminderOnOff As Boolean
+        Dim start As DateTime
+        Dim slut As DateTime
         Dim categorien As New List(Of String)()
-        Dim busystatus As Integer 
+        Dim busystatus As Integer
         Try
             ' When DataToNote is set, the note text is regenerated and written back into Person
             ' before it is used.
-            If Settings.DataToNote <> 0 Then Person.Anteckning = SkrivDataToNote() 
+            If Settings.DataToNote <> 0 Then Person.Anteckning = SkrivDataToNote()
             If Person.Anteckning.Length > 0 Then
-                Anteckning = Person.Anteckning.Trim 
+                Anteckning = Person.Anteckning.Trim
             Else
-                Anteckning = "" 
+                Anteckning = ""
             End If
             If Person.Uppref > 0 Then Projektnamn = HämtaProjektnamn(Person.Uppref)
 
             ' A start or end clock value above zero makes a timed event; both at zero make an
             ' all-day event. The all-day end is the day after SlutDatum because that end is
             ' exclusive, so a one-day entry runs from midnight to the next midnight.
-            If Person.Startkl > 0 or Person.Slutkl > 0 Then
+            If Person.Startkl > 0 Or Person.Slutkl > 0 Then
                 HelaDagen = False
                 ' The date and the CnvTimMin text are joined and then converted to DateTime by
                 ' VB's implicit string conversion.
@@ -275,13 +275,13 @@ Module ProgramGraph
 
             ' LarmKl doubles as the reminder lead time in minutes. When it is zero, 0 minutes is
             ' still sent but the reminder is off.
-            If Person.LarmKl > 0 Then 
+            If Person.LarmKl > 0 Then
                 ReminderOnOff = True
             Else
                 ReminderOnOff = False
             End If
 
-            ' eq kategorien    NamnKategori(Person.Filter) 
+            ' eq kategorien    NamnKategori(Person.Filter)
             If Person.Filter > 0 Then
                 categorien.Add(NamnKategori(Person.Filter))
             End If
@@ -305,7 +305,7 @@ Module ProgramGraph
             If Person.Ledig = 1 Then
                 busystatus = 3
             Else
-                If Person.Startkl > 0 or Person.Slutkl > 0 Then
+                If Person.Startkl > 0 Or Person.Slutkl > 0 Then
                     Select Case Settings.BusyStatus2
                         Case 0
                             busystatus = 0
@@ -333,10 +333,10 @@ Module ProgramGraph
                 .Subject = Trim(Person.Text),
                 .Body = New ItemBody() With {
                     .ContentType = BodyType.Text,
-                    .content = Anteckning
+                    .Content = Anteckning
                 },
                 .IsAllDay = HelaDagen,
-                .Start = New DateTimeTimeZone  With {
+                .Start = New DateTimeTimeZone With {
                     .DateTime = start.ToString("yyyy-MM-ddTHH:mm:ss"),
                     .TimeZone = "W. Europe Standard Time"
                 },
@@ -347,9 +347,9 @@ Module ProgramGraph
                 .Location = New Location With {
                     .DisplayName = Projektnamn
                 },
-                .ReminderMinutesBeforeStart = Convert.ToInt32(Person.LarmKl),
+                .ReminderMinutesBeforeStart = Person.LarmKl,
                 .IsReminderOn = ReminderOnOff,
-                .Categories = categorien.ToList(),
+                .Categories = categorien,
                 .ShowAs = BusyStatusToShowAs(busystatus)
             }
             ' Posts the event synchronously; the returned event supplies the new id and the
@@ -375,31 +375,31 @@ Module ProgramGraph
     ''' lastModifiedDateTime and returns it as Person.LastModTime. If the patch or the read fails,
     ''' the returned value is whatever LastModTime held before the call.
     ''' </summary>
-    Public Async Function UpdateAppointmentAsync(EventID As String) As task(Of DateTime)
+    Public Async Function UpdateAppointmentAsync(EventID As String) As Task(Of DateTime)
 
         Dim graphClient = GetGraphServiceClient(New String() {"https://graph.microsoft.com/.default"})
         Dim Projektnamn As String = ""
         Dim Anteckning As String = ""
         Dim categorien As New List(Of String)()
-        Dim busystatus As Integer 
-        Dim HelaDagen as boolean
-        Dim ReminderOnOff As boolean 
-        Dim start As DateTime 
-        Dim slut As DateTime 
+        Dim busystatus As Integer
+        Dim HelaDagen As Boolean
+        Dim ReminderOnOff As Boolean
+        Dim start As DateTime
+        Dim slut As DateTime
 
         Try
 
             ' The note, location, time, reminder, category and busy rules repeat those in
             ' AddAppointmentAsync, so a change to one must also be made in the other.
-            If Settings.DataToNote <> 0 Then Person.Anteckning = SkrivDataToNote() 
+            If Settings.DataToNote <> 0 Then Person.Anteckning = SkrivDataToNote()
             If Person.Anteckning.Length > 0 Then
-                Anteckning = Person.Anteckning.Trim 
+                Anteckning = Person.Anteckning.Trim
             Else
-                Anteckning = "" 
+                Anteckning = ""
             End If
-            If Person.Uppref > 0 Then Projektnamn = HämtaProjektnamn(Person.Uppref) 
+            If Person.Uppref > 0 Then Projektnamn = HämtaProjektnamn(Person.Uppref)
 
-            If Person.Startkl > 0 or Person.Slutkl > 0 Then 
+            If Person.Startkl > 0 Or Person.Slutkl > 0 Then
                 HelaDagen = False
                 ' Here the date and time text is parsed explicitly with DateTime.Parse, which uses
                 ' the current culture.
@@ -412,13 +412,13 @@ Module ProgramGraph
                 slut = Person.SlutDatum.AddDays(1).Date
             End If
 
-            If Person.LarmKl > 0 Then 
+            If Person.LarmKl > 0 Then
                 ReminderOnOff = True
             Else
                 ReminderOnOff = False
             End If
 
-            ' eq kategorien    NamnKategori(Person.Filter) 
+            ' eq kategorien    NamnKategori(Person.Filter)
             If Person.Filter > 0 Then
                 categorien.Add(NamnKategori(Person.Filter))
             End If
@@ -433,7 +433,7 @@ Module ProgramGraph
             If Person.Ledig = 1 Then
                 busystatus = 3
             Else
-                If Person.Startkl > 0 or Person.Slutkl > 0 Then
+                If Person.Startkl > 0 Or Person.Slutkl > 0 Then
                     Select Case Settings.BusyStatus2
                         Case 0
                             busystatus = 0
@@ -457,23 +457,23 @@ Module ProgramGraph
             ' The DateTimeOffset with zero offset is formatted without an offset specifier, so
             ' only the clock digits are sent. 08:00 stays 08:00, and the zone comes from the
             ' TimeZone field.
-            Dim appt as New [Event]() with {
+            Dim appt As New [Event]() With {
                 .Subject = Trim(Person.Text),
                 .IsAllDay = HelaDagen,
                 .Start = New DateTimeTimeZone With {
-                    .DateTime = New DateTimeOffset(start, TimeSpan.Zero).ToString("yyyy-MM-ddTHH:mm:ss"), 
+                    .DateTime = New DateTimeOffset(start, TimeSpan.Zero).ToString("yyyy-MM-ddTHH:mm:ss"),
                     .TimeZone = "W. Europe Standard Time"
                 },
-                .End = New DateTimeTimeZone  With {
-                    .DateTime = New DateTimeOffset(slut, TimeSpan.Zero).ToString("yyyy-MM-ddTHH:mm:ss"), 
+                .End = New DateTimeTimeZone With {
+                    .DateTime = New DateTimeOffset(slut, TimeSpan.Zero).ToString("yyyy-MM-ddTHH:mm:ss"),
                     .TimeZone = "W. Europe Standard Time"
                 },
                 .Location = New Location With {
                     .DisplayName = Projektnamn
                 },
-                .ReminderMinutesBeforeStart = Convert.ToInt32(Person.LarmKl),
+                .ReminderMinutesBeforeStart = Person.LarmKl,
                 .IsReminderOn = ReminderOnOff,
-                .categories = categorien.ToList(),
+                .Categories = categorien,
                 .ShowAs = BusyStatusToShowAs(busystatus)
             }
 
@@ -487,10 +487,10 @@ Module ProgramGraph
 
             ' This is the only awaited call, and its result is not used for the modification
             ' stamp.
-            Dim updatedEvent = Await graphClient.Users(gsSynka.ExchangeID).Events(EventID).PatchAsync(appt) 
-            ' cntMod is counted as soon as the patch succeeds, even if the follow-up read then
+            Dim updatedEvent = Await graphClient.Users(gsSynka.ExchangeID).Events(EventID).PatchAsync(appt)
+            ' cntMOD is counted as soon as the patch succeeds, even if the follow-up read then
             ' fails.
-            cntMod += 1
+            cntMOD += 1
 
 
             ' Hämta eventets senaste ändringstid från Exchange
