@@ -23,10 +23,10 @@ Public Class Form1
 
         CenterToScreen()
 
-        Dim fn As Integer = (Me.ProductVersion.IndexOf("."))
-        fn = Me.ProductVersion.IndexOf(".", fn + 1)
+        Dim Pos As Integer = Me.ProductVersion.IndexOf(".")
+        Pos = Me.ProductVersion.IndexOf(".", Pos + 1)
 
-        Me.Text = "Sync Master 10 - Version " & Me.ProductVersion.Substring(0, fn)
+        Me.Text = "Sync Master 10 - Version " & Me.ProductVersion.Substring(0, Pos)
 
         lblTabell.Text = ""
         ' The counter reads "done (total)", where total is the number of users to sync.
@@ -109,7 +109,7 @@ Public Class Form1
         Dim SlutDate As String
         Dim LastModifiedDate As String
 
-        Dim lvi As ListViewItem = New ListViewItem
+        Dim lvi As ListViewItem
         Dim myStoreItems As New List(Of ListViewItem)
         Dim Body As String = ""
 
@@ -118,12 +118,12 @@ Public Class Form1
         ' *** Get the exchange items
         ' *************************************************************************************
 
-        NoItems = CType(appointments.Count, Integer)
+        NoItems = appointments.Count
 
         ' NoItems holds the raw count, including entries skipped below.
         For i1 As Integer = 0 To NoItems - 1
             Try
-                CurrentAppointment = CType(appointments.Item(i1), AppointmentType)
+                CurrentAppointment = appointments(i1)
 
                 ' Private entries are never shown.
                 If CurrentAppointment.Sensitivity = AppointmentSensitivity.PrivateItem Then Continue For
@@ -135,7 +135,7 @@ Public Class Form1
                 ' "Vab,Möte".
                 If CurrentAppointment.Categories.Count > 0 Then
                     For i As Integer = 0 To CurrentAppointment.Categories.Count - 1
-                        Kategorier += CurrentAppointment.Categories(i).ToString() + ","
+                        Kategorier += CurrentAppointment.Categories(i) + ","
                     Next
                     Kategorier = Kategorier.Substring(0, Kategorier.Length - 1)
                 End If
@@ -150,7 +150,7 @@ Public Class Form1
                 End If
 
                 ' *** Location
-                If CurrentAppointment.Location Is Nothing Then Location = "" Else Location = CurrentAppointment.Location.ToLower.ToString
+                If CurrentAppointment.Location Is Nothing Then Location = "" Else Location = CurrentAppointment.Location.ToLower
                 ' Location is lowercased first, so "Sweden" and "SVERIGE" are skipped too.
                 If Location = "sverige" Or Location = "sweden" Then Continue For
 
@@ -162,7 +162,7 @@ Public Class Form1
                 If CurrentAppointment.Subject Is Nothing Then
                     Subject = "Text saknas i Outlook.."
                 Else
-                    Subject = CurrentAppointment.Subject.ToString
+                    Subject = CurrentAppointment.Subject
                 End If
                 ' Subjects longer than 60 characters are cut to their first 60.
                 If Subject.Length > 60 Then Subject = Subject.Substring(0, 60)
