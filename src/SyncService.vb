@@ -82,8 +82,8 @@ Public Class SyncService ' ===================================== Starta
                 Form1.lblTabell.Text = "Finished"
                 VisaResultat = True
                 ReadData()
-                Dim AppointsType As List(Of AppointmentType) = ReadAppointmentAsync()
-                Form1.VisaAppointments(AppointsType)
+                Dim Appointments As List(Of AppointmentType) = ReadAppointmentAsync()
+                Form1.VisaAppointments(Appointments)
             End If
 
             AvslutaSynk()
@@ -138,14 +138,14 @@ Public Class SyncService ' ===================================== Starta
                     If Settings.VisaPrg = 1 Then
                         ' Uses floating division before truncating: with 4 users, the first user
                         ' gives Int(1/4*100) = 25 and the last gives 100.
-                        Dim p1 As Integer = CInt(Int(CInt(UserNr + 1) / CInt(ListUsers.Count) * 100))
+                        Dim p1 As Integer = CInt(Int((UserNr + 1) / ListUsers.Count * 100))
                         Form1.ProgressBar1.Value = p1
                         Form1.ProgressBar1.PerformStep()
                     End If
                     If OneUserOnly Then
                         ' The combo index is one ahead of ListUsers, so selection 1 reads
                         ' ListUsers(0).
-                        Dim IndexSelect As Integer = Form1.cboUsers.SelectedIndex() - 1
+                        Dim IndexSelect As Integer = Form1.cboUsers.SelectedIndex - 1
                         User = Split(ListUsers(IndexSelect), ";")
                         Synka = True
                     Else
@@ -252,12 +252,12 @@ Public Class SyncService ' ===================================== Starta
 
             ' A one-item read acts as a probe. With zero items, all five steps are skipped, yet
             ' the calendar still counts toward cntSynkTab below.
-            Dim AppointsType As List(Of AppointmentType) = ReadOneAppointmentAsync()       'läser en möte
-            NoItems = AppointsType.Count                                    'Kollar om NoItems = 0 under ReadOneAppointmentAsync
+            Dim Appointments As List(Of AppointmentType) = ReadOneAppointmentAsync()       'läser en möte
+            NoItems = Appointments.Count                                    'Kollar om NoItems = 0 under ReadOneAppointmentAsync
             If NoItems <> 0 Then
                 LogSynk("---", "Connected to Exchange Server ")
-                AppointsType = ReadAppointmentAsync()
-                NoItems = AppointsType.Count
+                Appointments = ReadAppointmentAsync()
+                NoItems = Appointments.Count
                 LogSynk("---", "Number of records=" & CStr(NoItems), 0)
                 LogSynk("---", "Step 1", 0)
                 VisaResultat = False
@@ -269,8 +269,8 @@ Public Class SyncService ' ===================================== Starta
                 End If
                 LogSynk("---", "Step 2")
                 ReadData()                                 'Reads ALL EP to modEP
-                AppointsType = ReadAppointmentAsync()        'LÄSER ALLA MS
-                Form1.VisaAppointments(AppointsType)      'Skriver alla MSrecords
+                Appointments = ReadAppointmentAsync()        'LÄSER ALLA MS
+                Form1.VisaAppointments(Appointments)      'Skriver alla MSrecords
                 If Settings.VisaPrg = 1 Then
                     Form1.ListEP.Refresh()
                     Form1.ListMS.Refresh()
@@ -283,8 +283,8 @@ Public Class SyncService ' ===================================== Starta
                     ' Reloading both sides here makes the delete pass compare against the data
                     ' left by step 3 rather than the earlier snapshot.
                     ReadData()                               'Reads ALL EP to modEP
-                    AppointsType = ReadAppointmentAsync()      'LÄSER ALLA MS
-                    Form1.VisaAppointments(AppointsType)    'Skriver alla MSrecords
+                    Appointments = ReadAppointmentAsync()      'LÄSER ALLA MS
+                    Form1.VisaAppointments(Appointments)    'Skriver alla MSrecords
                     If Settings.VisaPrg = 1 Then
                         Form1.ListEP.Refresh()
                         Form1.ListMS.Refresh()
