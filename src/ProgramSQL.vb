@@ -590,21 +590,21 @@ Module ProgramSQL
         sResurs = ""
         While Restext.Length >= 2
             ' InStr and Mid are 1-based, so starting at 2 skips the leading separator, and
-            ' Restalis - 2 is the length of the text between the two separators.
-            Dim Restalis As Integer = InStr(2, Restext, ";")
-            Dim Narr As String
+            ' Pos - 2 is the length of the text between the two separators.
+            Dim Pos As Integer = InStr(2, Restext, ";")
+            Dim Resurs As String
 
-            If Restalis > 0 Then
-                Narr = UCase(Mid(Restext, 2, Restalis - 2))
-                If Left(Narr, 1) = "=" Then
+            If Pos > 0 Then
+                Resurs = UCase(Mid(Restext, 2, Pos - 2))
+                If Left(Resurs, 1) = "=" Then
                 Else
                     If sResurs.Length > 0 Then
-                        sResurs = sResurs & ", " & Narr
+                        sResurs = sResurs & ", " & Resurs
                     Else
-                        sResurs = Narr
+                        sResurs = Resurs
                     End If
                 End If
-                Restext = Mid(Restext, Restalis, Restext.Length)
+                Restext = Mid(Restext, Pos, Restext.Length)
             ElseIf Restext.Length > 0 Then
                 If sResurs.Length > 0 Then
                     sResurs = sResurs & ", " & Restext

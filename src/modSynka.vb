@@ -1134,7 +1134,7 @@ Module modSynka
         Dim Startdatum As String
         Dim Slutdatum As String
         Dim EP_PostID As Integer
-        Dim Patrull As Integer
+        Dim Pos As Integer
         Dim UppREP As Integer
         Dim PrelBokad As Integer
         Dim EP_Namn As String = ""
@@ -1189,8 +1189,8 @@ Module modSynka
                         KatEPOL = KatEPOL.ToLower
                         KatExcept = ";" + Settings.KatExcept + ";"
                         KatExcept = KatExcept.ToLower
-                        Patrull = InStr(1, KatExcept, KatEPOL)
-                        If Patrull > 0 Then NyKoll = False
+                        Pos = InStr(1, KatExcept, KatEPOL)
+                        If Pos > 0 Then NyKoll = False
                     End If
                     If NyKoll Then
                         ' Prelbokad
@@ -1336,8 +1336,8 @@ Module modSynka
                                 KatEPOL = KatEPOL.ToLower
                                 KatExcept = ";" + Settings.KatExcept + ";"
                                 KatExcept = KatExcept.ToLower
-                                Patrull = InStr(1, KatExcept, KatEPOL)
-                                If Patrull > 0 Then NyKoll = False
+                                Pos = InStr(1, KatExcept, KatEPOL)
+                                If Pos > 0 Then NyKoll = False
                             End If
                             If NyKoll Then
                                 Dim EP_EntryIDinfo As String = myReader.Item("EventID") & ""
@@ -1347,14 +1347,14 @@ Module modSynka
                                 ' not queued.
                                 If EP_EntryIDinfo.Length > 0 Then
                                     Dim Resurs As String = (";" + gsSynka.TabellID.ToUpper + ":")
-                                    Patrull = EP_EntryIDinfo.IndexOf(Resurs)
-                                    If Patrull = -1 Then
+                                    Pos = EP_EntryIDinfo.IndexOf(Resurs)
+                                    If Pos = -1 Then
                                         ' Denna post är ej tidigare kopplad till en post i Outlook och skall därför skrivas till Outlook.
                                         EP_EntryIDinfo = ""
                                     Else
-                                        Patrull = EP_EntryIDinfo.IndexOf(":", Patrull + 1)
-                                        Dim n As Integer = EP_EntryIDinfo.IndexOf(";", Patrull + 1)
-                                        EP_EntryIDinfo = EP_EntryIDinfo.Substring(Patrull + 1, n - Patrull - 1)
+                                        Pos = EP_EntryIDinfo.IndexOf(":", Pos + 1)
+                                        Dim n As Integer = EP_EntryIDinfo.IndexOf(";", Pos + 1)
+                                        EP_EntryIDinfo = EP_EntryIDinfo.Substring(Pos + 1, n - Pos - 1)
                                     End If
                                 End If
                                 If IsDBNull(myReader.Item("LastModTime")) Then Datum = myReader.Item("CreatedTime") Else Datum = myReader.Item("LastModTime")
