@@ -362,15 +362,15 @@ Public Class Form1
         ListEP.Items.Clear()
         ListMS.Items.Clear()
 
-        ' Fields: 0 is both the user and the table id, 1 the Exchange id, 2 a month count, e.g.
-        ' "ABC;abc-id;6".
+        ' Fields: 0 is both the user and the table id, 1 the Exchange id, 2 the user's PostID in
+        ' tblEpost, e.g. "ABC;abc-id;6".
         Dim sSplit As String() = Split(ListUsers.Item(cboUsers.SelectedIndex - 1), ";")
 
         gsSynka.User = sSplit(0)
         gsSynka.TabellID = sSplit(0)
         gsSynka.ExchangeID = sSplit(1)
 
-        Dim NoMonth As Integer = CInt(sSplit(2))
+        Dim PostID As Integer = CInt(sSplit(2))
 
         gsNamn = gsSynka.TabellID
 
