@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>
-''' The start job, run as a user runs it: Syncmaster10.exe under Mono with tidplan.ini beside it.
+''' The program's start, run as a user runs it: Syncmaster10.exe under Mono with tidplan.ini beside it.
 ''' </summary>
 <TestFixture>
 Public Class StartTests
