@@ -33,7 +33,7 @@ Module modSynka
         Dim EP_Sdatum As Date
         Dim EW_Sdatum As Date
         Dim SammaPost As Boolean
-        Dim EP_Kat As String
+        Dim Projektnamn As String
         Dim OutlookExist As Boolean
         Dim HeltDag As Boolean
 
@@ -155,18 +155,18 @@ Module modSynka
                                             MS_Post.Slutkl = CInt(Format$(Tid, "HHmm"))
                                         End If
                                         MS_Post.Anteckning = .SubItems(8).Text.Trim
-                                        EP_Kat = .SubItems(9).Text.Trim
+                                        Projektnamn = .SubItems(9).Text.Trim
                                         MS_Post.Uppref = 0
-                                        Dim Projektnamn As String = ""
+                                        Dim TabellUpp As String = ""
                                         Dim UppR As Integer
                                         ' Column 9 is looked up as a project name, first with
                                         ' HämtaUppdragRef and then with SökProjektnamn when that
                                         ' returns 0. Uppref stays 0 when the column is empty or
                                         ' neither lookup finds anything.
-                                        If EP_Kat <> "" Then
-                                            UppR = HämtaUppdragRef(EP_Kat, Projektnamn)
+                                        If Projektnamn <> "" Then
+                                            UppR = HämtaUppdragRef(Projektnamn, TabellUpp)
                                             If UppR = 0 Then
-                                                UppR = SökProjektnamn(EP_Kat, Projektnamn)
+                                                UppR = SökProjektnamn(Projektnamn, TabellUpp)
                                             End If
                                             MS_Post.Uppref = UppR
                                         End If
@@ -1095,7 +1095,7 @@ Module modSynka
                     ' A. Dela in strängen i delar (avgränsade med ";")
                     ' B. Filtrera bort eventuella tomma poster och poster som börjar med gsSynka.User följt av ":".
                     ' C. Lägg till den aktuella sammansättningen och skapa en ny sträng.
-                    Dim parts As New List(Of String)
+                    Dim parts As List(Of String)
                     Dim splitted As String() = EventID.Split(";"c)
                     ' Empty parts are dropped, so doubled ";;" collapse, and the rebuilt string
                     ' starts and ends with a single ";".
