@@ -130,8 +130,8 @@ Module ProgramGraph
                 ' Each time is converted from the zone the event reports, looked up by its Windows
                 ' id, into the machine's local zone. An unknown id throws, which ends the whole
                 ' read through the catch below.
-                Dim start As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(appointment.Start.TimeZone)
-                Dim slut As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(appointment.End.TimeZone)
+                Dim startZon As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(appointment.Start.TimeZone)
+                Dim slutZon As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(appointment.End.TimeZone)
 
                 Dim body As String = appointment.Body?.Content
 
@@ -154,8 +154,8 @@ Module ProgramGraph
                     .ConvertedId = appointment.Id,
                     .Subject = If(String.IsNullOrEmpty(appointment.Subject), "(no subject)", appointment.Subject),
                     .Body = body,
-                    .Start = TimeZoneInfo.ConvertTime(DateTime.Parse(appointment.Start.DateTime), start, TimeZoneInfo.Local),
-                    .Slut = TimeZoneInfo.ConvertTime(DateTime.Parse(appointment.End.DateTime), slut, TimeZoneInfo.Local),
+                    .Start = TimeZoneInfo.ConvertTime(DateTime.Parse(appointment.Start.DateTime), startZon, TimeZoneInfo.Local),
+                    .Slut = TimeZoneInfo.ConvertTime(DateTime.Parse(appointment.End.DateTime), slutZon, TimeZoneInfo.Local),
                     .IsAllDay = appointment.IsAllDay.GetValueOrDefault(False),
                     .Location = appointment.Location?.DisplayName,
                     .Categories = categories,
